@@ -130,8 +130,8 @@ Public Class Main
             'if we're in onNewBlock need to turn check fpu
             If bInOnNewBlockEvent Then
                 ' The result is not used. The flag is cleared right after, so this runs at most
-                ' once per OnNewBlock event.
-                Dim TempFpuState = DebugUtils._controlfp(&H8001F, &H10)
+                ' once per OnNewBlock event. msvcrt is there only on Windows.
+                If Environment.OSVersion.Platform = PlatformID.Win32NT Then DebugUtils._controlfp(&H8001F, &H10)
                 bInOnNewBlockEvent = False
             End If
             Dim r As New Reporter

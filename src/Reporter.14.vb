@@ -144,4 +144,40 @@ Partial Class Reporter
         Next
     End Sub
 
+    ''' <summary>
+    ''' Lists the parameters that the step at route changes, one row each with its value and units.
+    ''' </summary>
+    Private Sub PopulateChangedParms(ByRef tab As XmlNode, ByVal route As String)
+        Dim parms As Object, parm As String, datum As Object, ch As XmlNode, table As XmlNode, row As XmlNode
+
+        parms = ControlContext.resolve(route).ChangedParms.value
+
+        table = BuildTable("Changed Parameters")
+        tab.AppendChild(table)
+        row = BuildTableHeaderRow()
+        table.AppendChild(row)
+        ch = BuildRowDataElement(1, "Parameter", "Parameter")
+        row.AppendChild(ch)
+        ch = BuildRowDataElement(2, "Value", "Value")
+        row.AppendChild(ch)
+        ch = BuildRowDataElement(3, "Units", "Units")
+        row.AppendChild(ch)
+
+        For Each parm In parms
+            ' The doubled quotes yield a path such as OpStep("S1").ParmValue("Reflux ratio").
+            datum = ControlContext.resolve(route & ".ParmValue(""" & parm & """)")
+            row = xDoc.CreateElement("Row")
+            table.AppendChild(row)
+            ch = BuildRowDataElement(1, parm, "")
+            row.AppendChild(ch)
+            ' Each parameter has its own units, so value and units are both read in current units.
+            ch = BuildRowDataElement(2, FormatValue(datum.value("CurrentUnits")), "")
+            row.AppendChild(ch)
+            ch = BuildRowDataElement(3, datum.units("CurrentUnits"), "")
+            row.AppendChild(ch)
+        Next
+
+        SetWidth(table)
+    End Sub
+
 End Class

@@ -7,14 +7,11 @@ Partial Friend Class Reporter
 
 #Region "Private Declarations"
 
-    Private Property xDoc As Xml.XmlDocument
 
 #End Region
 
 #Region "Properties"
 
-    Public Property ControlContext As Object
-    Public Property ACMObject As AspenCustomModeler
 
 #End Region
 
@@ -109,6 +106,97 @@ Partial Friend Class Reporter
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' Builds the reflux results form: a Main tab with the reflux splitter results and, when there
+    ''' is a reflux drum, a Composition tab for the drum.
+    ''' </summary>
+    Private Function BuildRefluxResults() As Xml.XmlNode
+
+        Dim xResForm As Xml.XmlNode
+        Dim xTab As Xml.XmlNode
+
+        xResForm = BuildResultsForm("Reflux Results")
+
+        xTab = BuildTab("Main")
+        xResForm.AppendChild(xTab)
+        PopulateRefluxResultsMainTab(xTab)
+
+        ' Drum(1) exists only with a reflux drum.
+        If ControlContext.RefluxDrum.value = "Yes" Then
+            xTab = BuildTab("Composition")
+            xResForm.AppendChild(xTab)
+            PopulateDrumCompositionTab(xTab)
+        End If
+
+        Return xResForm
+
+    End Function
+
+    ''' <summary>
+    ''' Writes the reflux ratio and the reflux and distillate flow rates of the reflux splitter in
+    ''' the results basis, once per liquid when the phases are not "Vapor-Liquid".
+    ''' </summary>
+    Private Sub PopulateRefluxResultsMainTab(ByRef tab As Xml.XmlNode)
+
+        Dim xNode As Xml.XmlNode
+        Dim basis As String = ControlContext.ResultsBasis.value
+        Dim SystemPhase As String = ControlContext.ValidPhases.value
+        Dim flow As String
+        Dim liquids As New ArrayList
+        Dim labels As New ArrayList
+        Dim i As Integer
+
+        ' Any basis other than exactly "Mole" reads the mass flows, e.g. Split.FmRReflux.
+        If basis = "Mole" Then
+            flow = "Split.FR"
+        Else
+            flow = "Split.FmR"
+        End If
+
+        If SystemPhase = "Vapor-Liquid" Then
+            liquids.Add("") : labels.Add("")
+        Else
+            liquids.Add("1") : labels.Add(" liquid 1")
+            liquids.Add("2") : labels.Add(" liquid 2")
+        End If
+
+        xNode = BuildDataElement("Basis", basis, "")
+        tab.AppendChild(xNode)
+
+        For i = 0 To liquids.Count - 1
+            xNode = BuildDataElement("Reflux ratio" & labels(i), ControlContext.resolve("Split.RefluxRatio" & liquids(i)), False)
+            tab.AppendChild(xNode)
+            xNode = BuildDataElement("Reflux flow rate" & labels(i), ControlContext.resolve(flow & "Reflux" & liquids(i)), True)
+            tab.AppendChild(xNode)
+            xNode = BuildDataElement("Distillate flow rate" & labels(i), ControlContext.resolve(flow & "Dist" & liquids(i)), True)
+            tab.AppendChild(xNode)
+        Next
+
+    End Sub
+
+    ''' <summary>
+    ''' Writes the Basis element, then one reflux drum composition table per block of five
+    ''' components (the drum table also has a units column).
+    ''' </summary>
+    Private Sub PopulateDrumCompositionTab(ByRef tab As Xml.XmlNode)
+
+        Dim ComponentCount As Integer = ControlContext.ComponentList.components.count
+        Dim basis As String = ControlContext.ResultsBasis.value
+
+        Dim StartCol As Integer = 0
+        Dim NCols As Integer = 5
+
+        Dim xNode As Xml.XmlNode
+
+        xNode = BuildDataElement("Basis", basis, "")
+        tab.AppendChild(xNode)
+        Do While StartCol < ComponentCount
+            PopulateDrumCompositionTab_(tab, xNode, basis, NCols, StartCol)
+            StartCol += NCols
+        Loop
+
+    End Sub
 
     Private Function BuildResultPoint(ByVal rPoint As String) As Xml.XmlNode
 

@@ -345,4 +345,103 @@ Partial Friend Class Reporter
 
     End Function
 
+    ''' <summary>
+    ''' Fills the heat transfer summary tab: the pot temperature, the total duty, the duty of each
+    ''' heat transfer device and the duty exchanged with the environment.
+    ''' </summary>
+    Private Sub PopulateHeatTransferSummaryTab(ByRef tab As XmlNode)
+
+        Dim pot As Object = Me.ControlContext.Pot
+        Dim ht As Object = Me.ControlContext.Pot.HeatTransfer
+        Dim results As Object
+        Dim xData As XmlNode
+
+        results = pot.T
+        xData = Me.BuildDataElement("Temperature", results, True)
+        tab.AppendChild(xData)
+
+        results = pot.Q
+        xData = Me.BuildDataElement("Total heat transfer duty", results, True)
+        tab.AppendChild(xData)
+
+        results = ht.Jacket.Q
+        xData = Me.BuildDataElement("Jacket duty", results, True)
+        tab.AppendChild(xData)
+
+        results = ht.Coils.Q
+        xData = Me.BuildDataElement("Coils duty", results, True)
+        tab.AppendChild(xData)
+
+        results = ht.ExtHX.Q
+        xData = Me.BuildDataElement("Heat exchanger duty", results, True)
+        tab.AppendChild(xData)
+
+        results = pot.QEnv
+        xData = Me.BuildDataElement("Duty for heat transfer with environment", results, True)
+        tab.AppendChild(xData)
+
+    End Sub
+
+    Private Sub PopulateJacketTab(ByRef tab As XmlNode)
+
+        Dim jacket As Object = Me.ControlContext.Pot.HeatTransfer.Jacket
+        Dim results As Object
+        Dim xData As XmlNode
+
+        results = jacket.Q
+        xData = Me.BuildDataElement("Duty", results, True)
+        tab.AppendChild(xData)
+
+        results = jacket.TMed
+        xData = Me.BuildDataElement("Medium temperature", results, True)
+        tab.AppendChild(xData)
+
+        ' The wetted area is a pot variable, the same one the heating tab reports.
+        results = Me.ControlContext.Pot.AJacketAct
+        xData = Me.BuildDataElement("Jacket liquid contact area", results, True)
+        tab.AppendChild(xData)
+
+    End Sub
+
+    Private Sub PopulateCoilsTab(ByRef tab As XmlNode)
+
+        Dim coils As Object = Me.ControlContext.Pot.HeatTransfer.Coils
+        Dim results As Object
+        Dim xData As XmlNode
+
+        results = coils.Q
+        xData = Me.BuildDataElement("Duty", results, True)
+        tab.AppendChild(xData)
+
+        results = coils.TMed
+        xData = Me.BuildDataElement("Medium temperature", results, True)
+        tab.AppendChild(xData)
+
+        results = Me.ControlContext.Pot.ACoilAct
+        xData = Me.BuildDataElement("Coil liquid contact area", results, True)
+        tab.AppendChild(xData)
+
+    End Sub
+
+    Private Sub PopulateExtHXTab(ByRef tab As XmlNode)
+
+        Dim hx As Object = Me.ControlContext.Pot.HeatTransfer.ExtHX
+        Dim results As Object
+        Dim xData As XmlNode
+
+        results = hx.Q
+        xData = Me.BuildDataElement("Duty", results, True)
+        tab.AppendChild(xData)
+
+        results = hx.TMed
+        xData = Me.BuildDataElement("Medium temperature", results, True)
+        tab.AppendChild(xData)
+
+        ' Temperature of the pot liquid coming back from the exchanger.
+        results = hx.TOut
+        xData = Me.BuildDataElement("Return temperature", results, True)
+        tab.AppendChild(xData)
+
+    End Sub
+
 End Class

@@ -8,13 +8,10 @@ Partial Friend Class Reporter
     Implements IDisposable
     '_____________________________________________________________
     '=====================Member Data============================
-    Private Property xDoc As XmlDocument
     'XSL Transform File Locations
     'Reporting Directory
     'Variables
 
-    Public Property ControlContext As Object
-    Property ACMObject As AspenCustomModeler
 
     '--------------------------File Catch ----------------------------------
     Private Function ClaimFile(ByVal fName As String) As FileStream
@@ -106,6 +103,7 @@ Partial Friend Class Reporter
                     fName = sXSLLocation & "\" & sTXTFile
                     xslComp.Load(fName)
                     xslComp.Transform(xsrtOutput, Nothing, writer, xslResolver)
+                    writer.Close()
                 Case "RTF"
                     writer = New XmlTextWriter(fsReport, Nothing)
                     fName = sXSLLocation & "\" & sRTFFile

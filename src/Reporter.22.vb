@@ -499,4 +499,184 @@ Partial Friend Class Reporter
 
     End Function
 
+    ''' <summary>
+    ''' Fills the condenser main tab from the first condenser, with the same rows and labels as
+    ''' the second condenser's main tab.
+    ''' </summary>
+    Private Sub PopulateCondenserMainTab(ByRef tab As Xml.XmlNode)
+
+        Dim node As Xml.XmlNode
+
+        Dim Condenser As Object = Me.ControlContext.Condenser
+
+        Dim ValidPhases As String = Me.ControlContext.ValidPhases.value
+        Dim v As Object
+        Dim CondenserType As String = Condenser.CondenserType.value
+        Dim SubCSpec As String = Condenser.SubCSpec.value
+
+        ' inlet temperature
+        v = Condenser.Tin
+        node = BuildDataElement("Inlet temperature", v, True)
+        tab.AppendChild(node)
+
+        ' vapor outlet temperature for partial condensers
+        If CondenserType = "Partial" And SubCSpec <> "None" Then
+            v = Condenser.T
+            node = BuildDataElement("Outlet vapor temperature", v, True)
+            tab.AppendChild(node)
+        End If
+
+        ' outlet temperature
+        v = Condenser.T_calc
+        If CondenserType = "Partial" And SubCSpec <> "None" Then
+            ' special label for subcooled partial condensers
+            node = BuildDataElement("Outlet liquid temperature", v, True)
+        Else
+            node = BuildDataElement("Outlet temperature", v, True)
+        End If
+        tab.AppendChild(node)
+
+        ' outlet pressure
+        v = Condenser.P
+        node = BuildDataElement("Outlet pressure", v, True)
+        tab.AppendChild(node)
+
+        ' outlet vapor fraction
+        v = Condenser.Vf
+        node = BuildDataElement("Outlet vapor fraction", v, False)
+        tab.AppendChild(node)
+
+        ' outlet liquid fraction (or fractions)
+        If ValidPhases = "Vapor-Liquid" Then
+            v = Condenser.Lf
+            node = BuildDataElement("Outlet liquid fraction", v, False)
+            tab.AppendChild(node)
+        Else
+            v = Condenser.Lf1
+            node = BuildDataElement("Outlet liquid 1 fraction", v, False)
+            tab.AppendChild(node)
+
+            v = Condenser.Lf2
+            node = BuildDataElement("Outlet liquid 2 fraction", v, False)
+            tab.AppendChild(node)
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Fills the condenser cooling tab from the first condenser: duties, coolant temperatures for
+    ''' a partial condenser specified by coolant temperature, then the outlet flow rates in the
+    ''' results basis.
+    ''' </summary>
+    Private Sub PopulateCoolingTab(ByRef tab As Xml.XmlNode)
+
+        Dim node As Xml.XmlNode
+
+        Dim conddata As Object = Me.ControlContext.Condenser
+        Dim [ctype] As String = conddata.condensertype.value
+        Dim cspec As String = conddata.SubCSpec.value
+        Dim basis As String = Me.ControlContext.ResultsBasis.value
+        Dim Cond3Spec As String = conddata.PartialSpec.value
+        Dim SystemPhases As String = Me.ControlContext.ValidPhases.value
+
+        node = BuildDataElement("Basis", basis, "")
+        tab.AppendChild(node)
+
+        Dim val = conddata.Q
+        node = BuildDataElement("Duty", val, True)
+        tab.AppendChild(node)
+
+        Select Case [ctype]
+            Case "Total"
+                val = conddata.QCond
+                node = BuildDataElement("Condensing duty", val, True)
+                tab.AppendChild(node)
+            Case "Partial"
+                If Cond3Spec = "Coolant temperature" Then
+                    val = conddata.TCoolIn
+                    node = BuildDataElement("Coolant inlet temperature", val, True)
+                    tab.AppendChild(node)
+
+                    val = conddata.TCoolOut
+                    node = BuildDataElement("Coolant outlet temperature", val, True)
+                    tab.AppendChild(node)
+                End If
+        End Select
+
+        If cspec <> "None" Then
+            val = conddata.QCond
+            node = BuildDataElement("Condensing duty", val, True)
+            tab.AppendChild(node)
+
+            val = conddata.QSub
+            node = BuildDataElement("Subcooling duty", val, True)
+            tab.AppendChild(node)
+        End If
+
+        If basis = "Mole" Then
+            val = conddata.Flout
+            node = BuildDataElement("Liquid flow rate", val, True)
+            tab.AppendChild(node)
+
+            If SystemPhases <> "Vapor-Liquid" Then
+                val = conddata.Fl1out
+                node = BuildDataElement("Liquid 1 flow rate", val, True)
+                tab.AppendChild(node)
+                val = conddata.Fl2out
+                node = BuildDataElement("Liquid 2 flow rate", val, True)
+                tab.AppendChild(node)
+            End If
+
+            If [ctype] = "Partial" Then
+                val = conddata.Fvout
+                node = BuildDataElement("Vapor flow rate", val, True)
+                tab.AppendChild(node)
+            End If
+        Else
+            val = conddata.Fmlout
+            node = BuildDataElement("Liquid flow rate", val, True)
+            tab.AppendChild(node)
+
+            If SystemPhases <> "Vapor-Liquid" Then
+                val = conddata.Fml1out
+                node = BuildDataElement("Liquid 1 flow rate", val, True)
+                tab.AppendChild(node)
+                val = conddata.Fml2out
+                node = BuildDataElement("Liquid 2 flow rate", val, True)
+                tab.AppendChild(node)
+            End If
+
+            If [ctype] = "Partial" Then
+                val = conddata.Fmvout
+                node = BuildDataElement("Vapor flow rate", val, True)
+                tab.AppendChild(node)
+            End If
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Writes the Basis element, then one composition table of the first condenser per block of
+    ''' six components.
+    ''' </summary>
+    Private Sub PopulateCondenserCompositionTab(ByRef tab As Xml.XmlNode)
+
+        Dim ComponentCount As Integer = Me.ControlContext.ComponentList.components.count
+        Dim basis As String = Me.ControlContext.ResultsBasis.value
+
+        'Tables can only be 6 wide so split up the table into 6 columns each.
+        Dim StartCol As Integer = 0
+        Dim NCols As Integer = 6
+
+        Dim node As Xml.XmlNode
+
+        node = BuildDataElement("Basis", basis, "")
+        tab.AppendChild(node)
+        Do While StartCol < ComponentCount
+            PopulateCondenserCompositionTab_(tab, node, basis, NCols, StartCol)
+            StartCol += NCols
+        Loop
+
+    End Sub
+
 End Class

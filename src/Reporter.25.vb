@@ -219,5 +219,93 @@ Partial Friend Class Reporter
 
     End Function
 
+    ''' <summary>
+    ''' Writes the Basis element, then the flow rate of each distillate stream in the results
+    ''' basis. The streams listed follow the same phase and condenser tests as the composition
+    ''' table of PopulateDistillateCompositionTab_.
+    ''' </summary>
+    Private Sub PopulateDistillateMainTab(ByRef tab As XmlNode)
+        Dim node As XmlNode
+        Dim var As Object
+        Dim basis As String = ControlContext.ResultsBasis.value
+        Dim phase As String = ControlContext.ValidPhases.value
+        Dim CondenserType As String = ControlContext.Condenser.condensertype.value
+        Dim C2 As Boolean = Text.RegularExpressions.Regex.IsMatch(CondenserType, "2nd condenser")
+        Dim HasPartialCondenser As Boolean
+        Dim flow As String
+        Dim streams As New ArrayList
+        Dim labels As New ArrayList
+        Dim i As Integer
+
+        ' Any basis other than exactly "Mole" reads the mass flow.
+        If basis = "Mole" Then
+            flow = ".F"
+        Else
+            flow = ".Fm"
+        End If
+
+        If C2 Then
+            HasPartialCondenser = Text.RegularExpressions.Regex.IsMatch(ControlContext.Condenser2(1).condensertype.value, "^(Partial)")
+        Else
+            HasPartialCondenser = Text.RegularExpressions.Regex.IsMatch(CondenserType, "^(Partial)")
+        End If
+
+        If phase = "Vapor-Liquid" Then
+            streams.Add("LiqDist(1)") : labels.Add("Liquid distillate flow rate")
+            If C2 Then streams.Add("C2LiqDist(1)") : labels.Add("Liquid distillate flow rate condenser 2")
+        Else
+            streams.Add("Liq1Dist(1)") : labels.Add("Liquid 1 distillate flow rate")
+            streams.Add("Liq2Dist(1)") : labels.Add("Liquid 2 distillate flow rate")
+            If C2 Then
+                streams.Add("C2Liq1Dist(1)") : labels.Add("Liquid 1 distillate flow rate condenser 2")
+                streams.Add("C2Liq2Dist(1)") : labels.Add("Liquid 2 distillate flow rate condenser 2")
+            End If
+        End If
+
+        ' With a second condenser only its vapor distillate is listed, as in the composition
+        ' table.
+        If HasPartialCondenser Then
+            If C2 Then
+                streams.Add("C2VapDist(1)") : labels.Add("Vapor distillate flow rate condenser 2")
+            Else
+                streams.Add("VapDist(1)") : labels.Add("Vapor distillate flow rate")
+            End If
+        End If
+
+        node = BuildDataElement("Basis", basis, "")
+        tab.AppendChild(node)
+
+        For i = 0 To streams.Count - 1
+            var = ControlContext.resolve(streams(i) & flow)
+            node = BuildDataElement(labels(i), var, True)
+            tab.AppendChild(node)
+        Next
+
+    End Sub
+
+    ''' <summary>
+    ''' Writes the Basis element, then one distillate composition table per block of six
+    ''' components.
+    ''' </summary>
+    Private Sub PopulateDistillateCompositionTab(ByRef tab As XmlNode)
+
+        Dim ComponentCount As Integer = ControlContext.ComponentList.components.count
+        Dim basis As String = ControlContext.ResultsBasis.value
+
+        'Tables can only be 6 wide so split up the table into 6 columns each.
+        Dim StartCol As Integer = 0
+        Dim NCols As Integer = 6
+
+        Dim node As XmlNode
+
+        node = BuildDataElement("Basis", basis, "")
+        tab.AppendChild(node)
+        Do While StartCol < ComponentCount
+            PopulateDistillateCompositionTab_(tab, node, basis, NCols, StartCol)
+            StartCol += NCols
+        Loop
+
+    End Sub
+
 
 End Class

@@ -8,8 +8,6 @@ Partial Friend Class Reporter
     Implements IDisposable
 
 #Region "Properties"
-    Public ControlContext As Object
-    Private xDoc As XmlDocument
 
 #End Region
 

@@ -294,4 +294,343 @@ Partial Friend Class Reporter
 
     End Function
 
+    ''' <summary>
+    ''' Builds the Configuration form: the block layout on one tab and, when a reaction model is
+    ''' chosen, its reactions on a second tab.
+    ''' </summary>
+    Private Function BuildConfiguration() As XmlNode
+
+        Dim config As XmlNode
+        Dim tab As XmlNode
+        Dim element As XmlNode
+        Dim var As Object
+
+        config = BuildInputForm("Configuration", "")
+        tab = BuildTab("Configuration")
+        config.AppendChild(tab)
+
+        var = ControlContext.Configuration
+        element = BuildDataElement("Configuration", var, False)
+        tab.AppendChild(element)
+
+        ' A pot has no column, so the number of stages is reported only for other configurations.
+        If var.value <> "Pot" Then
+            var = ControlContext.NStage
+            element = BuildDataElement("Number of stages", var, False)
+            tab.AppendChild(element)
+        End If
+
+        var = ControlContext.ValidPhases
+        element = BuildDataElement("Valid phases", var, False)
+        tab.AppendChild(element)
+
+        var = ControlContext.Pot.ModelDetail
+        element = BuildDataElement("Pot model", var, False)
+        tab.AppendChild(element)
+
+        var = ControlContext.ReactionModel
+        element = BuildDataElement("Reaction model", var, False)
+        tab.AppendChild(element)
+
+        ' The model is looked up under "Reactions." the same way BuildReactionModels does.
+        If var.value <> "None" Then
+            tab = BuildTab("Reactions")
+            config.AppendChild(tab)
+            PopulateReactionConfiguration(tab, "Reactions." & var.value)
+        End If
+
+        BuildConfiguration = config
+
+    End Function
+
+    Private Function BuildPotGeometry() As XmlNode
+
+        Dim geometry As XmlNode
+        Dim tab As XmlNode
+        Dim element As XmlNode
+        Dim var As Object
+        Dim pot As Object
+
+        pot = ControlContext.Pot
+
+        geometry = BuildInputForm("Pot Geometry", "")
+        tab = BuildTab("Geometry")
+        geometry.AppendChild(tab)
+
+        var = pot.Orientation
+        element = BuildDataElement("Pot orientation", var, False)
+        tab.AppendChild(element)
+
+        var = pot.HeadType
+        element = BuildDataElement("Pot head type", var, False)
+        tab.AppendChild(element)
+
+        var = pot.Diameter
+        element = BuildDataElement("Pot diameter", var, True)
+        tab.AppendChild(element)
+
+        var = pot.Length
+        element = BuildDataElement("Pot length", var, True)
+        tab.AppendChild(element)
+
+        var = pot.V
+        element = BuildDataElement("Pot volume", var, True)
+        tab.AppendChild(element)
+
+        BuildPotGeometry = geometry
+
+    End Function
+
+    ''' <summary>
+    ''' Builds the Overhead form: condenser, then second condenser, reflux and reflux level tabs.
+    ''' The condenser tab reads the first Condenser the way PopulateCondenser2Tab reads Condenser2(1).
+    ''' </summary>
+    Private Function BuildOverHead() As XmlNode
+
+        Dim overhead As XmlNode
+        Dim tab As XmlNode
+        Dim el As XmlNode
+        Dim BSPUIel As Object = ControlContext.Condenser
+        Dim ItemProperty As Object = BSPUIel.CondenserType
+        Dim condType As String = ItemProperty.value.ToString
+
+        overhead = BuildInputForm("Overhead", "")
+        tab = BuildTab("Condenser")
+        overhead.AppendChild(tab)
+
+        el = BuildDataElement("Condenser type", ItemProperty, False)
+        tab.AppendChild(el)
+        ' As for the second condenser, only a partial condenser adds rows after its type.
+        Select Case condType
+            Case "Total"
+            Case "Partial"
+                ItemProperty = BSPUIel.PartialSpec
+                el = BuildDataElement("Partial condenser specification", ItemProperty, False)
+                tab.AppendChild(el)
+                Select Case ItemProperty.value.ToString
+                    Case "Temperature"
+                        ItemProperty = BSPUIel.T
+                        el = BuildDataElement("Temperature", ItemProperty, True)
+                        tab.AppendChild(el)
+                    Case "Vapor fraction"
+                        ItemProperty = BSPUIel.Vfr
+                        el = BuildDataElement("Vapor fraction", ItemProperty, False)
+                        tab.AppendChild(el)
+                    Case "Coolant temperature"
+                        ItemProperty = BSPUIel.UCond
+                        el = BuildDataElement("Condensing coefficient", ItemProperty, True)
+                        tab.AppendChild(el)
+                        ItemProperty = BSPUIel.USub
+                        el = BuildDataElement("Subcooling coefficient", ItemProperty, True)
+                        tab.AppendChild(el)
+                        ItemProperty = BSPUIel.A
+                        el = BuildDataElement("Area", ItemProperty, True)
+                        tab.AppendChild(el)
+                        ItemProperty = BSPUIel.TCoolIn
+                        el = BuildDataElement("Coolant inlet temperature", ItemProperty, True)
+                        tab.AppendChild(el)
+                        ItemProperty = BSPUIel.FCool
+                        el = BuildDataElement("Coolant mass flow", ItemProperty, True)
+                        tab.AppendChild(el)
+                        ItemProperty = BSPUIel.CpCool
+                        el = BuildDataElement("Coolant heat capacity", ItemProperty, True)
+                        tab.AppendChild(el)
+                End Select
+        End Select
+
+        ItemProperty = BSPUIel.SubCSpec
+        If ItemProperty.value <> "None" Then
+            el = BuildDataElement("Subcooled specification", ItemProperty, False)
+            tab.AppendChild(el)
+            Select Case ItemProperty.value.ToString
+                Case "Temperature"
+                    ItemProperty = BSPUIel.T
+                    el = BuildDataElement("Temperature", ItemProperty, True)
+                    tab.AppendChild(el)
+                Case "Degree of subcooling"
+                    ItemProperty = BSPUIel.SubCooling
+                    el = BuildDataElement("Degree of subcooling", ItemProperty, True)
+                    tab.AppendChild(el)
+            End Select
+        End If
+
+        ' The same substring test as the pressure tab and the results decides on a second
+        ' condenser.
+        If Text.RegularExpressions.Regex.IsMatch(condType, "2nd condenser") Then
+            tab = BuildTab("Second Condenser")
+            overhead.AppendChild(tab)
+            PopulateCondenser2Tab(tab)
+        End If
+
+        tab = BuildTab("Reflux")
+        overhead.AppendChild(tab)
+        PopulateRefluxTab(tab)
+
+        ' This test must agree with the one in PopulateRefluxLevelTab, so the tab is added only
+        ' when it gets rows.
+        If ControlContext.RefluxDrum.value = "Yes" And ControlContext.PressureHoldups.value = "Calculated" Then
+            tab = BuildTab("Reflux Level")
+            overhead.AppendChild(tab)
+            PopulateRefluxLevelTab(tab)
+        End If
+
+        BuildOverHead = overhead
+
+    End Function
+
+    Private Function BuildHeatTransfer() As XmlNode
+
+        Dim heat As XmlNode
+        Dim tab As XmlNode
+        Dim element As XmlNode
+
+        heat = BuildInputForm("Heat Transfer", "")
+        tab = BuildTab("Heating")
+        heat.AppendChild(tab)
+
+        ' PopulateHeatingTab chooses its contact areas by this method but does not list it.
+        element = BuildDataElement("Heating method", ControlContext.Pot.HeatingMethod, False)
+        tab.AppendChild(element)
+        PopulateHeatingTab(tab)
+
+        BuildHeatTransfer = heat
+
+    End Function
+
+    Private Function BuildReceivers() As XmlNode
+
+        Dim receivers As XmlNode
+        Dim tab As XmlNode
+
+        receivers = BuildInputForm("Receivers", "")
+
+        ' A "Pot" configuration has no distillate, as in PopulateReceiverRecycleTab.
+        If ControlContext.Configuration.value <> "Pot" Then
+            tab = BuildTab("Distillate")
+            receivers.AppendChild(tab)
+            PopulateDistillateTab(tab)
+        End If
+
+        ' The side draws tab is left out when no side draw receivers exist.
+        If ControlContext.SDRec.value.count > 0 Then
+            tab = BuildTab("Side Draws")
+            receivers.AppendChild(tab)
+            PopulateSideDrawsTab(tab)
+        End If
+
+        BuildReceivers = receivers
+
+    End Function
+
+    ''' <summary>
+    ''' Builds the Final Conditions form: the condition that ends the run of batches, with the
+    ''' number of batches it uses.
+    ''' </summary>
+    Private Function BuildFinalConditions() As XmlNode
+
+        Dim final As XmlNode
+        Dim tab As XmlNode
+        Dim element As XmlNode
+        Dim var As Object
+
+        final = BuildInputForm("Final Conditions", "")
+        tab = BuildTab("Main")
+        final.AppendChild(tab)
+
+        var = ControlContext.EndCondition
+        element = BuildDataElement("End condition", var, False)
+        tab.AppendChild(element)
+
+        ' The same choice as PopulateBatchResultsMainTab: any other condition uses the maximum.
+        If var.value = "Fixed number of batches" Then
+            var = ControlContext.NumberOfBatches
+            element = BuildDataElement("Number of batches", var, False)
+        Else
+            var = ControlContext.MaxNumberOfBatches
+            element = BuildDataElement("Maximum number of batches", var, False)
+        End If
+        tab.AppendChild(element)
+
+        BuildFinalConditions = final
+
+    End Function
+
+    ''' <summary>
+    ''' Builds the Reporting form from the block's Report* settings, the same ones
+    ''' InitialiseSettings reads.
+    ''' </summary>
+    Private Function BuildReporting() As XmlNode
+
+        Dim reporting As XmlNode
+        Dim tab As XmlNode
+        Dim element As XmlNode
+
+        reporting = BuildInputForm("Reporting", "")
+        tab = BuildTab("Main")
+        reporting.AppendChild(tab)
+
+        element = BuildDataElement("Reporting enabled", ControlContext.ReportEnabled, False)
+        tab.AppendChild(element)
+        element = BuildDataElement("Report inputs", ControlContext.ReportInputs, False)
+        tab.AppendChild(element)
+        element = BuildDataElement("Report results", ControlContext.ReportResults, False)
+        tab.AppendChild(element)
+        element = BuildDataElement("Report file", ControlContext.ReportFile, False)
+        tab.AppendChild(element)
+        element = BuildDataElement("Report file path", ControlContext.ReportFilePath, False)
+        tab.AppendChild(element)
+        element = BuildDataElement("Report format", ControlContext.ReportFormat, False)
+        tab.AppendChild(element)
+        element = BuildDataElement("Report at start of run", ControlContext.ReportStartofRun, False)
+        tab.AppendChild(element)
+        element = BuildDataElement("Report at end of run", ControlContext.ReportEndofRun, False)
+        tab.AppendChild(element)
+        element = BuildDataElement("Report at end of each batch", ControlContext.ReportBatchEnd, False)
+        tab.AppendChild(element)
+        element = BuildDataElement("Report at end of each operating step", ControlContext.ReportStepEnd, False)
+        tab.AppendChild(element)
+
+        BuildReporting = reporting
+
+    End Function
+
+    Private Function BuildSolverOptions() As XmlNode
+
+        Dim solver As XmlNode
+        Dim tab As XmlNode
+        Dim element As XmlNode
+
+        solver = BuildInputForm("Solver Options", "")
+        tab = BuildTab("Main")
+        solver.AppendChild(tab)
+
+        element = BuildDataElement("Initialization mode", ControlContext.InitMode, False)
+        tab.AppendChild(element)
+        element = BuildDataElement("Flash tolerance", ControlContext.FlashTol, False)
+        tab.AppendChild(element)
+        element = BuildDataElement("Maximum flash iterations", ControlContext.FlashMaxIter, False)
+        tab.AppendChild(element)
+
+        BuildSolverOptions = solver
+
+    End Function
+
+    Private Function BuildAdvanced() As XmlNode
+
+        Dim advanced As XmlNode
+        Dim tab As XmlNode
+        Dim element As XmlNode
+
+        advanced = BuildInputForm("Advanced", "")
+        tab = BuildTab("Main")
+        advanced.AppendChild(tab)
+
+        ' Read by the same path as BuildNodes and BuildOpSteps; "Yes" selects the OpStepModel paths.
+        element = BuildDataElement("Support multiple triggers", ControlContext.resolve("SUPPORTMULTIPLETRIGGERS"), False)
+        tab.AppendChild(element)
+
+        BuildAdvanced = advanced
+
+    End Function
+
 End Class

@@ -315,14 +315,15 @@ Private Function FormatValue(ByVal value As Double) As String
       g = Graphics.FromHwnd(IntPtr.Zero)
       dc = g.GetHdc()
       hdc = dc.ToInt32
+      ' The Graphics is busy while its device context is held, so it is released before the
+      ' resolution is read.
+      g.ReleaseHdc(dc)
 
       If IsHorizontal = True Then
-          PixelsPerInch = GetDeviceCaps(hdc, WU_LOGPIXELSX)
+          PixelsPerInch = g.DpiX
       Else
-          PixelsPerInch = GetDeviceCaps(hdc, WU_LOGPIXELSY)
+          PixelsPerInch = g.DpiY
       End If
-
-      g.ReleaseHdc(dc)
 
       ' At 96 pixels per inch, 1440 twips gives 96 pixels.
       Return CInt(Twips / 1440 * PixelsPerInch)
@@ -337,14 +338,15 @@ Private Function FormatValue(ByVal value As Double) As String
       g = Graphics.FromHwnd(IntPtr.Zero)
       dc = g.GetHdc()
       hdc = dc.ToInt32
+      ' The Graphics is busy while its device context is held, so it is released before the
+      ' resolution is read.
+      g.ReleaseHdc(dc)
 
       If IsHorizontal = True Then
-          PixelsPerInch = GetDeviceCaps(hdc, WU_LOGPIXELSX)
+          PixelsPerInch = g.DpiX
       Else
-          PixelsPerInch = GetDeviceCaps(hdc, WU_LOGPIXELSY)
+          PixelsPerInch = g.DpiY
       End If
-
-      g.ReleaseHdc(dc)
 
       inches = Pixels / PixelsPerInch
       Return CInt(inches * 1440)

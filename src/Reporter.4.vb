@@ -202,4 +202,58 @@ Partial Class Reporter
             PopulateReaction(tab, obj, rxn)
         Next
     End Function
+
+    ''' <summary>
+    ''' Appends one reaction of the reaction model rm to tab: its name and type, the kinetic
+    ''' constants of a kinetic reaction, then a table of stoichiometric coefficients and orders.
+    ''' The name comes first because PopulateReactionConfiguration puts every reaction on one tab.
+    ''' </summary>
+    Private Sub PopulateReaction(ByRef tab As XmlNode, ByVal rm As Object, ByVal rxn As String)
+        Dim d As XmlNode
+        Dim run As Object
+        Dim reaction As Object
+        Dim table As XmlNode
+        Dim row As XmlNode
+        Dim name As String
+        Dim runs As Object
+
+        reaction = rm.Rxn(rxn)
+        d = BuildDataElement("Reaction", rxn, "")
+        tab.AppendChild(d)
+        run = reaction.RxnType
+        d = BuildDataElement("Reaction type", run, False)
+        tab.AppendChild(d)
+        If run.value = "Kinetic" Then
+            run = reaction.k0
+            d = BuildDataElement("Pre-exponential factor", run, False)
+            tab.AppendChild(d)
+            run = reaction.Ea
+            d = BuildDataElement("Activation energy", run, True)
+            tab.AppendChild(d)
+        End If
+
+        table = BuildTable("Stoichiometry")
+        tab.AppendChild(table)
+        row = BuildTableHeaderRow()
+        table.AppendChild(row)
+        d = BuildRowDataElement(1, "Component", "Name")
+        row.AppendChild(d)
+        d = BuildRowDataElement(2, "Coefficient", "Coefficient")
+        row.AppendChild(d)
+        d = BuildRowDataElement(3, "Order", "Order")
+        row.AppendChild(d)
+
+        runs = ControlContext.ComponentList.components
+        For Each name In runs
+            row = xDoc.CreateElement("Row")
+            table.AppendChild(row)
+            d = BuildRowDataElement(1, name, "")
+            row.AppendChild(d)
+            d = BuildRowDataElement(2, FormatValue(reaction.Stoich(name).value), "")
+            row.AppendChild(d)
+            d = BuildRowDataElement(3, FormatValue(reaction.Order(name).value), "")
+            row.AppendChild(d)
+        Next
+        SetWidth(table)
+    End Sub
 End Class

@@ -8,7 +8,6 @@ Partial Friend Class Reporter
   ''' A missing or misspelled member raises an error only when its branch runs. Must be set before
   ''' any tab is populated.
   ''' </summary>
-  Public Property ControlContext As Object
 
   ''' <summary>
   ''' Writes the second condenser's rows into tab in a fixed order: type, then the partial

@@ -326,4 +326,45 @@ Partial Friend Class Reporter
         Return form
     End Function
 
+    ''' <summary>
+    ''' Writes the efficiency type, then one row of start stage, end stage and efficiency per
+    ''' efficiency section, the way PopulateHoldupsTab lists holdup sections.
+    ''' </summary>
+    Private Sub PopulateEfficienciesTab(ByRef tab As Xml.XmlNode)
+        Dim val As Object
+        Dim elem As Xml.XmlNode
+        Dim tblEff As Xml.XmlNode
+        Dim hRow As Xml.XmlNode
+        Dim rw As Xml.XmlNode
+
+        val = ControlContext.EffType
+        elem = BuildDataElement("Efficiency type", val, False)
+        tab.AppendChild(elem)
+
+        tblEff = BuildTable("Efficiencies")
+        tab.AppendChild(tblEff)
+        hRow = BuildTableHeaderRow()
+        tblEff.AppendChild(hRow)
+        elem = BuildRowDataElement(1, "Start stage", "StartStage")
+        hRow.AppendChild(elem)
+        elem = BuildRowDataElement(2, "End stage", "EndStage")
+        hRow.AppendChild(elem)
+        elem = BuildRowDataElement(3, "Efficiency", "Efficiency")
+        hRow.AppendChild(elem)
+
+        ' EffSec is an integer set like InternalsSec, and each member indexes EffSections.
+        For Each iNum As Integer In ControlContext.EffSec.value
+            val = ControlContext.EffSections(iNum)
+            rw = xDoc.CreateElement("Row")
+            tblEff.AppendChild(rw)
+            elem = BuildRowDataElement(1, val.StartStage.value, "")
+            rw.AppendChild(elem)
+            elem = BuildRowDataElement(2, val.EndStage.value, "")
+            rw.AppendChild(elem)
+            elem = BuildRowDataElement(3, FormatValue(val.Eff.value), "")
+            rw.AppendChild(elem)
+        Next
+        SetWidth(tblEff)
+    End Sub
+
 End Class

@@ -73,4 +73,29 @@ Public Interface IAspenModelerEvents
     <PreserveSig()> <DispId(2066)> Sub OnUserEvent(<MarshalAs(UnmanagedType.Struct)> ByVal sUserString As Object)
 End Interface
 
+'''****************************************************************************************
+''' AspenCustomModeler is the modeler application as the cycle manager and the reporter use it.
+'''****************************************************************************************
+<InterfaceType(ComInterfaceType.InterfaceIsIDispatch)> _
+Public Interface AspenCustomModeler
+    ReadOnly Property Simulation() As AspenModelerSimulation
+    ReadOnly Property ActiveDocument() As Object
+    ReadOnly Property AppName() As String
+    Sub Msg(ByVal sMessage As String)
+    Sub AddEventSink(ByVal oSink As Object)
+    Sub RemoveEventSink(ByVal oSink As Object)
+End Interface
+
+'''****************************************************************************************
+''' AspenModelerSimulation is the simulation of the active document, with its run clock.
+'''****************************************************************************************
+<InterfaceType(ComInterfaceType.InterfaceIsIDispatch)> _
+Public Interface AspenModelerSimulation
+    Inherits IAspenModelerDocument
+    ReadOnly Property Time() As Double
+    ReadOnly Property DisplayTime() As Double
+    ReadOnly Property ExperimentTimeUnit() As String
+    Sub Interrupt(ByVal cvWait As Object)
+End Interface
+
 End Namespace
