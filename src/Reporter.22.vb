@@ -333,27 +333,27 @@ Partial Friend Class Reporter
 
             kj = Me.ControlContext.rhoml(i)
 
-            If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentsUnits"))
+            If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentUnits"))
             rhoLValueList.Add(FormatValue(kj.value("CurrentUnits")))
 
             kj = Me.ControlContext.rhomv(i)
 
-            If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentsUnits"))
+            If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentUnits"))
             rhoVValueList.Add(FormatValue(kj.value("CurrentUnits")))
 
             kj = Me.ControlContext.viscl(i)
 
-            If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentsUnits"))
+            If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentUnits"))
             viscLValueList.Add(FormatValue(kj.value("CurrentUnits")))
 
             kj = Me.ControlContext.viscv(i)
 
-            If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentsUnits"))
+            If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentUnits"))
             viscVValueList.Add(FormatValue(kj.value("CurrentUnits")))
 
             kj = Me.ControlContext.surfl(i)
 
-            If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentsUnits"))
+            If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentUnits"))
             surfTValueList.Add(FormatValue(kj.value("CurrentUnits")))
 
         Next

@@ -127,7 +127,7 @@ Partial Friend Class Reporter
         ' This runs once per block of six components, rounded up: 7 components give two tables.
         ' With no components only the Basis element is written and no table is built.
         Do While StartCol < ComponentCount
-            PopulateCondenserCompositionTab_(tab, node, basis, NCols, StartCol)
+            PopulateCondenser2CompositionTab_(tab, node, basis, NCols, StartCol)
             StartCol += NCols
         Loop
 

@@ -183,7 +183,7 @@ Partial Friend Class Reporter
         For Each DataByCompForThisRecv In DataByCompList
             row = xDoc.CreateElement("Row")
             table.AppendChild(row)
-            i = 2
+            i = 1
             For Each value In DataByCompForThisRecv
                 rowData = BuildRowDataElement(i, value, "")
                 row.AppendChild(rowData)
@@ -205,7 +205,7 @@ Partial Friend Class Reporter
         For Each DataByCompForThisRecv In HoldupByComp
             row = xDoc.CreateElement("Row")
             table.AppendChild(row)
-            i = 2
+            i = 1
             For Each value In DataByCompForThisRecv
                 rowData = BuildRowDataElement(i, value, "")
                 row.AppendChild(rowData)
