@@ -232,7 +232,7 @@ Partial Friend Class Reporter
 #Region " Initial Charge Tab "
 
     ''' <summary>
-    ''' Returns Nothing unless the initial condition is "Total reflux" or "Charge", so callers must
+    ''' Returns Nothing unless the initial condition is "Total reflux" or "Initial charge", so callers must
     ''' handle a missing section.
     ''' </summary>
     Private Function BuildMultipleBatchInitialCharge() As XmlNode
@@ -242,7 +242,7 @@ Partial Friend Class Reporter
 
         section = Nothing
 
-        If IC = "Total reflux" Or IC = "Charge" Then
+        If IC = "Total reflux" Or IC = "Initial charge" Then
             section = BuildResultsForm("Initial Charge")
             Dim tab As XmlNode
             tab = BuildTab("Charge")

@@ -114,7 +114,7 @@
       <xsl:with-param name="a" select="'Tab'"/>
       <xsl:with-param name="b" select="@Name"/>
     </xsl:call-template>
-    <xsl:apply-templates select="DataElement|Table"/>
+    <xsl:apply-templates select="Tab|DataElement|Table"/>
   </xsl:template>
 
   <xsl:template match="DataElement">

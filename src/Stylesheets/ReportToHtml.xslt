@@ -115,7 +115,7 @@
         <xsl:with-param name="s" select="@Name"/>
       </xsl:call-template>
     </h4>
-    <xsl:apply-templates select="DataElement|Table"/>
+    <xsl:apply-templates select="Tab|DataElement|Table"/>
   </xsl:template>
 
   <!-- A run of DataElements makes one table, started by its first element. -->

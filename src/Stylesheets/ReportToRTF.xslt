@@ -109,7 +109,7 @@
       <xsl:with-param name="s" select="@Name"/>
     </xsl:call-template>
     <xsl:value-of select="concat('}\par', $nl)"/>
-    <xsl:apply-templates select="DataElement|Table"/>
+    <xsl:apply-templates select="Tab|DataElement|Table"/>
   </xsl:template>
 
   <!-- One table row of three fixed cells: text, value, units. -->

@@ -86,7 +86,7 @@
 
   <xsl:template match="Tab">
     <xsl:value-of select="concat('  Tab: ', @Name, $nl)"/>
-    <xsl:apply-templates select="DataElement|Table"/>
+    <xsl:apply-templates select="Tab|DataElement|Table"/>
     <xsl:value-of select="$nl"/>
   </xsl:template>
 
