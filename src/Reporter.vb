@@ -460,8 +460,10 @@ Partial Friend Class Reporter
                            IO.File.Delete(sXMLfile)      '' Delete the file
                            fsXML = IO.File.Open(sXMLfile, IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.Read)
                            ' xDoc stays set after this, so the next GetXMLDoc returns it without
-                           ' reloading the file.
+                           ' reloading the file; the stream is rewound so that the next Save
+                           ' writes from the start.
                            xDoc.Save(fsXML)      '' Rewrite altered xml file
+                           fsXML.Position = 0
                        End If
                    End If
                Else            '' if file doesn't already exist - create it

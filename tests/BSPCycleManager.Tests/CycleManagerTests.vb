@@ -39,7 +39,7 @@ Public Class CycleManagerTests
     Public Sub Step_end_reports_on_the_pause_and_resumes()
         Dim run As New HostRun("Column")
         run.Script("Run", "UserEvent B1 BSOpStepEnd")
-        Assert.False(IO.File.Exists(run.XmlPath))
+        Assert.Equal(0L, New IO.FileInfo(run.XmlPath).Length)
         run.Script("Pause")
         Assert.Equal({"EndofOperatingStep"}, run.Points())
         Assert.Equal("Running", run.App.Simulation.State)
@@ -101,7 +101,7 @@ Public Class CycleManagerTests
     Public Sub Restart_and_rewind_start_every_reporter_afresh()
         For Each restart In {"UserEvent B1 BSRestart", "Rewind"}
             Dim run As New HostRun("Column")
-            run.Script("Set Time = 1", "UserEvent B1 BSReportNow", "UserEvent B1 BSReportNow")
+            run.Script("UserEvent B1 BSReportNow", "Set Time = 1", "UserEvent B1 BSReportNow")
             Assert.Equal(2, run.Points().Count)
             run.Script("Set Time = 0", restart, "UserEvent B1 BSReportNow")
             Assert.Equal({"Intermediate"}, run.Points())
@@ -165,7 +165,7 @@ Public Class CycleManagerTests
         Dim close As New HostRun("Column")
         close.Script("UserEvent B1 BSCloseDocument", "Run", "UserEvent B1 BSOpStepEnd", "Pause")
         Assert.Equal("Paused", close.App.Simulation.State)
-        Assert.False(IO.File.Exists(close.XmlPath))
+        Assert.Equal(0L, New IO.FileInfo(close.XmlPath).Length)
 
         For Each action In {"Open Column.bsp", "New", "Quit"}
             Dim run As New HostRun("Column")
@@ -175,7 +175,7 @@ Public Class CycleManagerTests
             ' The sink is gone: events no longer reach the cycle manager.
             run.App.Open(run.DocumentPath)
             run.Script("UserEvent B1 BSReportNow")
-            Assert.False(IO.File.Exists(run.XmlPath))
+            Assert.Equal(0L, New IO.FileInfo(run.XmlPath).Length)
         Next
     End Sub
 
@@ -185,7 +185,7 @@ Public Class CycleManagerTests
         run.Script("UserEvent B1 BSOpStepEnd", "Pause")
         Assert.Contains("Script BatchSep.MultipleBatchControl ran", run.App.Messages)
         Assert.Equal("Paused", run.App.Simulation.State)
-        Assert.False(IO.File.Exists(run.XmlPath))
+        Assert.Equal(0L, New IO.FileInfo(run.XmlPath).Length)
     End Sub
 
     <Fact>

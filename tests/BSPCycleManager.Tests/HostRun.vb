@@ -14,16 +14,22 @@ Public Class HostRun
     Public ReadOnly Manager As Object
     Public ReadOnly Folder As String
     Public ReadOnly Name As String
+    Private Shared last As HostRun
 
     ''' <summary>
     ''' lines are document lines added to the copy, after the example's own.
     ''' </summary>
     Public Sub New(ByVal document As String, ByVal ParamArray lines() As String)
+        ' The last run's reporters hold their XML files open: the host quits it first.
+        If last IsNot Nothing Then last.App.Quit()
+        last = Me
         Name = document
         Folder = NewFolder()
         IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "examples", document & ".bsp"), DocumentPath)
         IO.File.AppendAllLines(DocumentPath, lines)
-        IO.File.Delete(XmlPath)
+        ' An XML file left from an earlier run: the first report, at batch 1 and time 0, starts it
+        ' afresh and holds it open for reading.
+        IO.File.WriteAllText(XmlPath, "")
         App.Open(DocumentPath)
         Manager = CreateObject("BSPCycleManager380.Main")
         Manager.Application = App

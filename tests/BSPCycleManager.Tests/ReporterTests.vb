@@ -1,0 +1,85 @@
+Imports System.Xml
+
+''' <summary>
+''' The reporter's jobs: the report files, the inputs and results it writes, the XML it keeps and
+''' the significant figures it shows.
+''' </summary>
+Public Class ReporterTests
+
+    Private Shared Function Names(ByVal nodes As XmlNodeList) As String()
+        Return nodes.Cast(Of XmlNode).Select(Function(n) n.Attributes("Name").Value).ToArray()
+    End Function
+
+    Private Shared Function DataValue(ByVal node As XmlNode, ByVal text As String) As String
+        Return node.SelectSingleNode(".//DataElement[Text='" & text & "']/Value").InnerText
+    End Function
+
+    ''' <summary>
+    ''' Runs the example's own script after the cycle manager is attached, as the start does.
+    ''' </summary>
+    Private Shared Function RunExample(ByVal document As String, ByVal ParamArray lines() As String) As HostRun
+        Dim run As New HostRun(document, lines)
+        RunHost.Program.RunScript(run.App, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "examples", document & ".script"))
+        Assert.Empty(run.Errors())
+        Return run
+    End Function
+
+    <Fact>
+    Public Sub Pot_inputs_hold_experiments_and_fitting_cases_only_when_fitting()
+        Dim fitting As New HostRun("Pot")
+        fitting.Script("UserEvent B1 BSReportNow")
+        Dim inputs As XmlNode = fitting.Xml().SelectSingleNode("//Inputs")
+        Assert.Equal({"Species", "HYDROLYSIS", "Configuration", "Pot Geometry", "Heat Transfer", "Receivers", "TC1", "Initial Conditions", "F1", "Heatup", "Dosing", "Stripping", "EXP1", "EXP2", "FIT1", "Final Conditions", "Reporting", "Solver Options", "Advanced"}, Names(inputs.SelectNodes("InputForm")))
+        Assert.Equal({"Description", "Reactor Conditions", "Doses", "Measurements"}, Names(inputs.SelectNodes("InputForm[@Name='EXP2']/Tab")))
+        Assert.Equal({"Configure", "Estimated Parameters", "Predicted vs Measured"}, Names(inputs.SelectNodes("InputForm[@Name='FIT1']/Tab")))
+        Assert.Equal("2.48814", DataValue(inputs.SelectSingleNode("InputForm[@Name='Pot Geometry']"), "Pot volume"))
+
+        Dim simulating As New HostRun("Pot", "B1.ABSRunMode = ""Simulation""")
+        simulating.Script("UserEvent B1 BSReportNow")
+        Dim forms() As String = Names(simulating.Xml().SelectNodes("//Inputs/InputForm"))
+        Assert.Contains("EXP1", forms)
+        Assert.DoesNotContain("FIT1", forms)
+    End Sub
+
+    <Fact>
+    Public Sub Pot_results_follow_every_reporting_point_of_two_batches()
+        Dim run As HostRun = RunExample("Pot")
+        Dim doc As XmlDocument = run.Xml()
+        Assert.Equal({"StartofRun", "EndofOperatingStep", "EndofOperatingStep", "EndofOperatingStep", "EndofBatch", "EndofOperatingStep", "EndofOperatingStep", "EndofOperatingStep", "EndofBatch", "EndofRun"}, run.Points())
+
+        Dim first As XmlNode = doc.SelectSingleNode("//Results[ResultPoint/BatchNumber='1'][ResultPoint/ResultDescription/EndofOperatingStep]")
+        Assert.Equal({"Charge Stream Results", "Pot Results", "Controller Results", "Operating Step Results", "Multiple Batch Results"}, Names(first.SelectNodes("ResultsForm")))
+        Assert.Equal({"Holdup", "Heat transfer summary", "Jacket", "Coils", "Heat exchanger"}, Names(first.SelectNodes("ResultsForm[@Name='Pot Results']/Tab")))
+        ' A later batch starts from a carried-over initial charge.
+        Dim later As XmlNode = doc.SelectSingleNode("//Results[ResultPoint/BatchNumber='2'][ResultPoint/ResultDescription/EndofOperatingStep]")
+        Assert.Equal("Initial Charge", later.SelectSingleNode("ResultsForm").Attributes("Name").Value)
+        Assert.Equal("20", DataValue(later, "Recycled charge"))
+
+        ' The format edit between the batches leaves the first batch's CSV and goes on in HTML.
+        Assert.Contains("Results: End of run", run.ReportText("Pot.html"))
+        Assert.DoesNotContain("End of run", run.ReportText("Pot.csv"))
+    End Sub
+
+    <Fact>
+    Public Sub Values_show_the_users_significant_figures_or_six()
+        Dim six As New HostRun("Pot")
+        six.Script("UserEvent B1 BSReportNow")
+        Assert.Equal("2.48814", DataValue(six.Xml(), "Pot volume"))
+
+        Dim three As New HostRun("Pot", "SigFig = 3")
+        three.Script("UserEvent B1 BSReportNow")
+        Assert.Equal("2.49", DataValue(three.Xml(), "Pot volume"))
+    End Sub
+
+    <Fact>
+    Public Sub The_XML_is_kept_between_reports_and_a_later_batch_at_time_zero_drops_its_own_results()
+        Dim run As New HostRun("Pot")
+        run.Script("UserEvent B1 BSReportNow", "Set Time = 1", "Set B1.BatchNumber = 2", "UserEvent B1 BSReportNow", "Set B1.BatchNumber = 3", "UserEvent B1 BSReportNow")
+        Assert.Equal({"1", "2", "3"}, run.Xml().SelectNodes("//ResultPoint/BatchNumber").Cast(Of XmlNode).Select(Function(n) n.InnerText))
+
+        run.Script("Set B1.BatchNumber = 2", "UserEvent B1 BSRestart", "Set Time = 0", "UserEvent B1 BSReportNow")
+        Dim doc As XmlDocument = run.Xml()
+        Assert.Equal({"1", "2"}, doc.SelectNodes("//ResultPoint/BatchNumber").Cast(Of XmlNode).Select(Function(n) n.InnerText))
+                Assert.Equal(1, doc.SelectNodes("//Inputs").Count)
+    End Sub
+End Class
