@@ -310,7 +310,7 @@ Partial Friend Class Reporter
 
         Dim stage As Xml.XmlNode
 
-        Dim stageNumber, k As Integer
+        Dim stageNumber, j, k As Integer
 
         Dim kj As Object
         Dim unitsName As String
@@ -331,27 +331,33 @@ Partial Friend Class Reporter
 
         For i = startStage To nStage
 
-            kj = Me.ControlContext.rhoml(i)
+            ' The drum and the second condenser are read from the same swapped indexes as in the
+            ' holdup table.
+            j = i
+            If i = -1 Then j = 0
+            If i = 0 And secondCondenser Then j = -1
+
+            kj = Me.ControlContext.rhoml(j)
 
             If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentUnits"))
             rhoLValueList.Add(FormatValue(kj.value("CurrentUnits")))
 
-            kj = Me.ControlContext.rhomv(i)
+            kj = Me.ControlContext.rhomv(j)
 
             If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentUnits"))
             rhoVValueList.Add(FormatValue(kj.value("CurrentUnits")))
 
-            kj = Me.ControlContext.viscl(i)
+            kj = Me.ControlContext.viscl(j)
 
             If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentUnits"))
             viscLValueList.Add(FormatValue(kj.value("CurrentUnits")))
 
-            kj = Me.ControlContext.viscv(i)
+            kj = Me.ControlContext.viscv(j)
 
             If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentUnits"))
             viscVValueList.Add(FormatValue(kj.value("CurrentUnits")))
 
-            kj = Me.ControlContext.surfl(i)
+            kj = Me.ControlContext.surfl(j)
 
             If i = startStage Then propertiesUnitsList.Add(kj.units("CurrentUnits"))
             surfTValueList.Add(FormatValue(kj.value("CurrentUnits")))

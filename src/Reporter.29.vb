@@ -138,6 +138,7 @@ Partial Friend Class Reporter
         For Each cellText In names
             cell = BuildRowDataElement(col, cellText, "")
             row.AppendChild(cell)
+            col += 1
         Next
 
         ' We now add the holdup summary table first
@@ -158,6 +159,7 @@ Partial Friend Class Reporter
         For Each cellText In flows
             cell = BuildRowDataElement(col, cellText, "")
             row.AppendChild(cell)
+            col += 1
         Next
 
 
@@ -174,6 +176,7 @@ Partial Friend Class Reporter
         For Each cellText In holdups
             cell = BuildRowDataElement(col, cellText, "")
             row.AppendChild(cell)
+            col += 1
         Next
 
         row = xDoc.CreateElement("Row")
@@ -193,10 +196,11 @@ Partial Friend Class Reporter
             row = xDoc.CreateElement("Row")
             table.AppendChild(row)
 
-            col = 2
+            col = 1
             For Each cellText In ar
                 cell = BuildRowDataElement(col, cellText, "")
                 row.AppendChild(cell)
+                col += 1
             Next
         Next
 
@@ -216,10 +220,11 @@ Partial Friend Class Reporter
             row = xDoc.CreateElement("Row")
             table.AppendChild(row)
 
-            col = 2
+            col = 1
             For Each cellText In ar
                 cell = BuildRowDataElement(col, cellText, "")
                 row.AppendChild(cell)
+                col += 1
             Next
         Next
 

@@ -170,14 +170,14 @@ Partial Friend Class Reporter
             'packing size
             If .PackSize <> TPSR_RMISS Then
                 attrib = sect.PackSize
-                node = BuildDataElement("Packing size", .PackSize, attrib.units)
+                node = BuildDataElement("Packing size", .PackSize, CStr(attrib.units))
                 tab.AppendChild(node)
             End If
 
             'packing factor
             If .Factor <> TPSR_RMISS Then
                 attrib = sect.PackFac
-                node = BuildDataElement("Packing factor", .Factor, attrib.units)
+                node = BuildDataElement("Packing factor", .Factor, CStr(attrib.units))
                 tab.AppendChild(node)
             End If
 
@@ -244,14 +244,14 @@ Partial Friend Class Reporter
             'surface area
             If Not .SurfaceArea = TPSR_RMISS Then
                 attrib = sect.SpSurf
-                node = BuildDataElement("Surface area", .SurfaceArea, attrib.units)
+                node = BuildDataElement("Surface area", .SurfaceArea, CStr(attrib.units))
                 tab.AppendChild(node)
             End If
 
             'void fraction
             If .VoidFraction <> TPSR_RMISS Then
                 attrib = sect.Voidage
-                node = BuildDataElement("Void fraction", .VoidFraction, attrib.units)
+                node = BuildDataElement("Void fraction", .VoidFraction, CStr(attrib.units))
                 tab.AppendChild(node)
             End If
 
