@@ -92,7 +92,7 @@ Public Class CycleManagerTests
     <Fact>
     Public Sub Report_now_and_run_end_report_every_reporter()
         Dim run As New HostRun("Column")
-        run.Script("Set Time = 1.5", "UserEvent B1 BSReportNow", "Set Time = 3", "UserEvent B1 BSRunEnd")
+        run.Script("UserEvent B1 BSReportNow", "Set Time = 3", "UserEvent B1 BSRunEnd")
         Assert.Equal({"Intermediate", "EndofRun"}, run.Points())
         Assert.Empty(run.Errors())
     End Sub
@@ -130,7 +130,7 @@ Public Class CycleManagerTests
 
         ' F1 is no BatchSep: it has no reporter, and its edit renames nothing.
         run.Script("AddBlock F1 Feed B1", "Edit F1.ReportFormat = ""HTML""")
-        Assert.Equal("Column.txt", run.Value("F1.ReportFile"))
+        Assert.Equal("Mine.csv", run.Value("F1.ReportFile"))
         Assert.Empty(run.Errors())
     End Sub
 

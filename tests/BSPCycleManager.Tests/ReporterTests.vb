@@ -82,4 +82,70 @@ Public Class ReporterTests
         Assert.Equal({"1", "2"}, doc.SelectNodes("//ResultPoint/BatchNumber").Cast(Of XmlNode).Select(Function(n) n.InnerText))
                 Assert.Equal(1, doc.SelectNodes("//Inputs").Count)
     End Sub
+
+    <Theory>
+    <InlineData("TXT", "txt", "Pot volume +2\.488 m3", "ETHANOL +Liquid +46\.07")>
+    <InlineData("RTF", "rtf", "Pot volume\\cell 2\.488\\cell m3", "ETHANOL\\cell Liquid\\cell 46\.07")>
+    <InlineData("CSV", "csv", "Pot volume,2\.488,m3", "ETHANOL,Liquid,46\.07")>
+    <InlineData("HTML", "html", "<td>Pot volume</td><td>2\.488</td><td>m3</td>", "<td>ETHANOL</td><td>Liquid</td><td>46\.07</td>")>
+    Public Sub A_report_reads_back_whole_in_each_format(ByVal format As String, ByVal extension As String, ByVal valueWithUnits As String, ByVal tableRow As String)
+        Dim run As New HostRun("Column", "B1.ReportFormat = """ & format & """", "B1.ReportFile = ""Column." & extension & """")
+        run.Script("UserEvent B1 BSReportNow")
+        Dim text As String = run.ReportText("Column." & extension)
+        Assert.Contains("Report for Column.bsp", text)
+        Assert.Matches(valueWithUnits, text)
+        Assert.Matches(tableRow, text)
+        ' The last form of the results is there too: the file is not cut short.
+        Assert.Contains("Time from start of first batch", text)
+    End Sub
+
+    <Fact>
+    Public Sub Column_inputs_show_each_kind_of_internals_by_its_option_tables()
+        Dim run As New HostRun("Column")
+        run.Script("UserEvent B1 BSReportNow")
+        Dim inputs As XmlNode = run.Xml().SelectSingleNode("//Inputs")
+        Assert.Equal({"Tray", "Packing", "Vendor Tray", "Vendor Packing"}, inputs.SelectNodes("InputForm[@NodeType='Internal']").Cast(Of XmlNode).Select(Function(f) DataValue(f, "Section type")))
+        Dim tray As XmlNode = inputs.SelectSingleNode("InputForm[@Name='3']")
+        Assert.Equal({"Specification", "Design/Pressure Drop", "Layout", "Downcomers"}, Names(tray.SelectNodes("Tab")))
+        Assert.Equal("Glitsch Ballast", DataValue(tray, "Tray type"))
+        Assert.Equal("12 gauge", DataValue(tray, "Deck thickness"))
+        Assert.Equal("Stainless steel 304", DataValue(tray, "Valve material"))
+        Dim packing As XmlNode = inputs.SelectSingleNode("InputForm[@Name='4']")
+        Assert.Equal({"Specification", "Design/Pressure Drop", "Stichlmair"}, Names(packing.SelectNodes("Tab")))
+        Assert.Equal("PALL", DataValue(packing, "Packing type"))
+        Assert.Equal("0.9", DataValue(packing, "Stichlmair constant 2"))
+        Assert.Equal({"Condenser", "Second Condenser", "Reflux", "Reflux Level"}, Names(inputs.SelectNodes("InputForm[@Name='Overhead']/Tab")))
+
+        ' A code with no entry in the option tables is shown blank.
+        Dim unknown As New HostRun("Column", "B1.InternalsSections(3).DeckThck = 9", "B1.InternalsSections(4).PackMtrl = 9")
+        unknown.Script("UserEvent B1 BSReportNow")
+        Assert.Equal("", DataValue(unknown.Xml(), "Deck thickness"))
+        Assert.Equal("", DataValue(unknown.Xml(), "Packing material"))
+        Assert.Empty(unknown.Errors())
+    End Sub
+
+    <Fact>
+    Public Sub Column_results_hold_every_form_at_each_reporting_point()
+        Dim run As HostRun = RunExample("Column")
+        Dim doc As XmlDocument = run.Xml()
+        Assert.Equal({"StartofRun", "EndofOperatingStep", "EndofOperatingStep", "EndofOperatingStep", "EndofBatch", "EndofOperatingStep", "EndofOperatingStep", "EndofOperatingStep", "EndofBatch", "EndofRun"}, run.Points())
+        Dim forms() As String = {"Charge Stream Results", "Pot Results", "Profile Results", "Condenser Results", "Second Condenser Results", "Reflux Results", "Distillate Results", "Holdup Summary Results", "Controller Results", "Operating Step Results", "Multiple Batch Results"}
+        For Each result As XmlNode In doc.SelectNodes("//Results[ResultPoint/ResultDescription/StartofRun or ResultPoint/ResultDescription/EndofOperatingStep]")
+            Dim later As Boolean = result.SelectSingleNode("ResultPoint/BatchNumber").InnerText = "2"
+            Assert.Equal(If(later, {"Initial Charge"}.Concat(forms), forms), Names(result.SelectNodes("ResultsForm")))
+        Next
+        Dim start As XmlNode = doc.SelectSingleNode("//Results[1]")
+        Assert.Equal({"TPFQ", "Reactions", "Composition", "Holdup", "Properties"}, Names(start.SelectNodes("ResultsForm[@Name='Profile Results']/Tab")))
+
+        ' Each condenser shows its own composition.
+        Dim first As String = start.SelectSingleNode("ResultsForm[@Name='Condenser Results']/Tab[@Name='Composition']/Table").InnerXml
+        Dim second As String = start.SelectSingleNode("ResultsForm[@Name='Second Condenser Results']/Tab[@Name='Composition']/Table").InnerXml
+        Assert.Contains("0.98298", first)
+        Assert.Contains("0.99746", second)
+        Assert.DoesNotContain("0.98298", second)
+
+        ' The format edit between the batches leaves the first batch's TXT and goes on in RTF.
+        Assert.Contains("End of run", run.ReportText("Column.rtf"))
+        Assert.DoesNotContain("End of run", run.ReportText("Column.txt"))
+    End Sub
 End Class
