@@ -95,7 +95,8 @@ Public Class ReporterTests
         Assert.Contains("Report for Column.bsp", text)
         Assert.Matches(valueWithUnits, text)
         Assert.Matches(tableRow, text)
-        ' The last form of the results is there too: the file is not cut short.
+        ' A tab within a tab, and the last form of the results: the file holds the whole report.
+        Assert.Contains("Receiver SD1", text)
         Assert.Contains("Time from start of first batch", text)
     End Sub
 
