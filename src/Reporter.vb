@@ -444,9 +444,10 @@ Partial Friend Class Reporter
 
        If fsXML Is Nothing Then
            Try
-               If IO.File.Exists(sXMLfile) Then       '' if file already exists - set xDoc based 
+               If IO.File.Exists(sXMLfile) Then       '' if file already exists - set xDoc based on it
                    ' Zero simulation time marks the start of a run. Batch 1 starts a fresh file,
-                   ' and later batches drop only their own and later results.
+                   ' and later batches drop only their own and later results. At any other time
+                   ' the file is continued: its header and inputs stay, new results follow.
                    If nSimTime = 0 Then
                        If nBatchNumber = 1 Then      '' Delete the file
                            IO.File.Delete(sXMLfile)
@@ -465,9 +466,15 @@ Partial Friend Class Reporter
                            xDoc.Save(fsXML)      '' Rewrite altered xml file
                            fsXML.Position = 0
                        End If
+                   Else
+                       fsXML = IO.File.Open(sXMLfile, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.Read)
+                       bDocCreated = True
+                       bHeaderAdded = True
+                       bInputsAdded = True
                    End If
-               Else            '' if file doesn't already exist - create it
+               Else            '' if file doesn't already exist - create it, GetXMLDoc builds the skeleton
                    fsXML = IO.File.Create(sXMLfile)
+                   bDocCreated = False
                End If
            Catch ioex As IO.IOException
                MsgBox("The file " & sXMLfile & " is in use by another process" & vbCrLf &

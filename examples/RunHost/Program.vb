@@ -9,16 +9,17 @@ Public Module Program
         app.Open(args(0))
         Dim cm = CreateObject("BSPCycleManager380.Main")
         cm.Application = app
-        RunScript(app, args(1))
+        RunScript(app, cm, args(1))
     End Sub
 
     ''' <summary>
     ''' Host actions: Open doc, New, SaveAs path, Quit, Edit path = value, Set path = value,
     ''' AddBlock name type [copy of block], DeleteBlock name, UserEvent block text, Run, Pause,
-    ''' Rewind. Block-side lines, as a block's own script does: DebugOn, Block name, Report.
+    ''' Rewind. Block-side lines, as a block's own script does: DebugOn, Block name, Report;
+    ''' DebugOn turns debug mode on for the cycle manager handed the application as well.
     ''' Relative paths resolve against the document's folder.
     ''' </summary>
-    Public Sub RunScript(ByVal app As HostApplication, ByVal scriptFile As String)
+    Public Sub RunScript(ByVal app As HostApplication, ByVal manager As Object, ByVal scriptFile As String)
         Dim blockSide As Object = Nothing
         For Each raw In IO.File.ReadAllLines(scriptFile)
             Dim line As String = HostDocument.SplitOutside(raw, "#"c)(0).Trim()
@@ -46,7 +47,10 @@ Public Module Program
                 Case "rewind" : app.Rewind()
                 Case "debugon", "block", "report"
                     If blockSide Is Nothing Then blockSide = CreateObject("BSPCycleManager380.Main")
-                    If words(0).ToLowerInvariant() = "debugon" Then blockSide.DebugOn = True
+                    If words(0).ToLowerInvariant() = "debugon" Then
+                        blockSide.DebugOn = True
+                        manager.DebugOn = True
+                    End If
                     If words(0).ToLowerInvariant() = "block" Then blockSide.Block = app.Simulation.Flowsheet.resolve(rest)
                     If words(0).ToLowerInvariant() = "report" Then blockSide.Report()
                 Case Else

@@ -62,8 +62,7 @@ Public Class CycleManagerTests
     <Fact>
     Public Sub Debug_mode_runs_the_flowsheet_scripts_first_and_falls_back_to_the_library()
         Dim own As New HostRun("Column", "B1.ReportEnabled = False", "Scripts = {""MultipleBatchControl"", ""OnStartRun""}")
-        own.Manager.DebugOn = True
-        own.Script("Run", "UserEvent B1 BSBatchEnd", "Pause", "UserEvent B1 BSStartNextBatch", "UserEvent B1 BSStepNextBatch")
+        own.Script("DebugOn", "Run", "UserEvent B1 BSBatchEnd", "Pause", "UserEvent B1 BSStartNextBatch", "UserEvent B1 BSStepNextBatch")
         Assert.Contains("Flowsheet script MultipleBatchControl ran", own.App.Messages)
         Assert.Contains("Flowsheet script OnStartRun ran", own.App.Messages)
         Assert.DoesNotContain("Script BatchSep.MultipleBatchControl ran", own.App.Messages)
@@ -119,6 +118,43 @@ Public Class CycleManagerTests
         run.Script("Edit B1.ReportEnabled = False", "UserEvent B1 BSOpStepEnd", "Pause")
         Assert.Equal({"Intermediate"}, run.Points())
     End Sub
+
+    <Fact>
+    Public Sub An_XML_file_is_started_on_creation_and_continued_at_a_time_other_than_0()
+        Dim startOfRun() As String = {"Run", "UserEvent B1 BSInitStarted", "UserEvent B1 BSInitCompletedOK"}
+        ' Save As, rewind, run again: the new XML file gets the skeleton.
+        Dim lab3 As String = IO.Path.Combine(IO.Path.GetTempPath(), "Lab3.xml")
+        IO.File.Delete(lab3)
+        Dim saved As New HostRun("Pot")
+        saved.Script(startOfRun.Concat({"Set Time = 1", "UserEvent B1 BSOpStepEnd", "Pause", "SaveAs Lab3.bsp", "Rewind"}).Concat(startOfRun).ToArray())
+        ' The new file is held unshared until the reporters are released.
+        saved.App.Quit()
+        Assert.Equal({"Header", "Inputs", "StartofRun"}, Outline(saved.Xml(lab3)))
+        Assert.Empty(saved.Errors())
+
+        ' A restart at time 1 continues the file.
+        Dim restarted As New HostRun("Pot")
+        restarted.Script(startOfRun.Concat({"Set Time = 1", "UserEvent B1 BSRestart", "UserEvent B1 BSOpStepEnd", "Pause"}).ToArray())
+        Assert.Equal({"Header", "Inputs", "StartofRun", "EndofOperatingStep"}, Outline(restarted.Xml()))
+        Assert.Empty(restarted.Errors())
+
+        ' A document opened again at time 2, with the XML of its start of run left from before.
+        Dim started As New HostRun("Pot")
+        started.Script(startOfRun)
+        Dim kept As String = IO.File.ReadAllText(started.XmlPath)
+        Dim reopened As New HostRun("Pot", "Time = 2")
+        IO.File.WriteAllText(reopened.XmlPath, kept)
+        reopened.Script("UserEvent B1 BSReportNow", "UserEvent B1 BSReportNow")
+        Assert.Equal({"Header", "Inputs", "StartofRun", "Intermediate", "Intermediate"}, Outline(reopened.Xml()))
+        Assert.Empty(reopened.Errors())
+    End Sub
+
+    ''' <summary>
+    ''' Header, Inputs and the reporting points of the Results, in document order.
+    ''' </summary>
+    Private Shared Function Outline(ByVal doc As Xml.XmlDocument) As List(Of String)
+        Return doc.SelectNodes("/*/Header | /*/Inputs | /*/Results/ResultPoint/ResultDescription/*").Cast(Of Xml.XmlNode).Select(Function(n) n.Name).ToList()
+    End Function
 
     <Fact>
     Public Sub Report_setting_edits_rename_only_on_a_new_format_and_skip_blocks_without_reporter()

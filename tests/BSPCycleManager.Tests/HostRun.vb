@@ -60,16 +60,16 @@ Public Class HostRun
         If lines.Length = 0 Then Exit Sub
         Dim file As String = IO.Path.Combine(Folder, "test.script")
         IO.File.WriteAllLines(file, lines)
-        RunHost.Program.RunScript(App, file)
+        RunHost.Program.RunScript(App, Manager, file)
     End Sub
 
     Public Function Value(ByVal path As String) As Object
         Return App.Simulation.Flowsheet.resolve(path).value
     End Function
 
-    Public Function Xml() As XmlDocument
+    Public Function Xml(Optional ByVal path As String = Nothing) As XmlDocument
         Dim doc As New XmlDocument
-        Using stream As New IO.FileStream(XmlPath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+        Using stream As New IO.FileStream(If(path, XmlPath), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
             doc.Load(stream)
         End Using
         Return doc

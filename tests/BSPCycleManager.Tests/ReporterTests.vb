@@ -19,7 +19,7 @@ Public Class ReporterTests
     ''' </summary>
     Private Shared Function RunExample(ByVal document As String, ByVal ParamArray lines() As String) As HostRun
         Dim run As New HostRun(document, lines)
-        RunHost.Program.RunScript(run.App, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "examples", document & ".script"))
+        RunHost.Program.RunScript(run.App, run.Manager, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "examples", document & ".script"))
         Assert.Empty(run.Errors())
         Return run
     End Function
