@@ -454,9 +454,12 @@ Partial Friend Class Reporter
                            bDocCreated = False
                            fsXML = IO.File.Open(sXMLfile, IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.Read)
                        Else                        '' Delete results nodes from nBatchNumber
-                           ' The existing file must be loaded and pruned into xDoc before it is
-                           ' deleted. xDoc stays in memory and is written back to the new file
-                           ' below.
+                           ' The existing file is loaded and pruned into xDoc before it is
+                           ' deleted, and its header and inputs stay. xDoc stays in memory and is
+                           ' written back to the new file below.
+                           bDocCreated = True
+                           bHeaderAdded = True
+                           bInputsAdded = True
                            DeleteResultNodes(nBatchNumber)
                            IO.File.Delete(sXMLfile)      '' Delete the file
                            fsXML = IO.File.Open(sXMLfile, IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.Read)
@@ -473,8 +476,11 @@ Partial Friend Class Reporter
                        bInputsAdded = True
                    End If
                Else            '' if file doesn't already exist - create it, GetXMLDoc builds the skeleton
+                   ' and the next report adds the header and inputs.
                    fsXML = IO.File.Create(sXMLfile)
                    bDocCreated = False
+                   bHeaderAdded = False
+                   bInputsAdded = False
                End If
            Catch ioex As IO.IOException
                MsgBox("The file " & sXMLfile & " is in use by another process" & vbCrLf &

@@ -129,13 +129,13 @@ Public Class CycleManagerTests
         saved.Script(startOfRun.Concat({"Set Time = 1", "UserEvent B1 BSOpStepEnd", "Pause", "SaveAs Lab3.bsp", "Rewind"}).Concat(startOfRun).ToArray())
         ' The new file is held unshared until the reporters are released.
         saved.App.Quit()
-        Assert.Equal({"Header", "Inputs", "StartofRun"}, Outline(saved.Xml(lab3)))
+        Assert.Equal({"Header", "Inputs", "StartofRun 1"}, Outline(saved.Xml(lab3)))
         Assert.Empty(saved.Errors())
 
         ' A restart at time 1 continues the file.
         Dim restarted As New HostRun("Pot")
         restarted.Script(startOfRun.Concat({"Set Time = 1", "UserEvent B1 BSRestart", "UserEvent B1 BSOpStepEnd", "Pause"}).ToArray())
-        Assert.Equal({"Header", "Inputs", "StartofRun", "EndofOperatingStep"}, Outline(restarted.Xml()))
+        Assert.Equal({"Header", "Inputs", "StartofRun 1", "EndofOperatingStep 1"}, Outline(restarted.Xml()))
         Assert.Empty(restarted.Errors())
 
         ' A document opened again at time 2, with the XML of its start of run left from before.
@@ -145,15 +145,41 @@ Public Class CycleManagerTests
         Dim reopened As New HostRun("Pot", "Time = 2")
         IO.File.WriteAllText(reopened.XmlPath, kept)
         reopened.Script("UserEvent B1 BSReportNow", "UserEvent B1 BSReportNow")
-        Assert.Equal({"Header", "Inputs", "StartofRun", "Intermediate", "Intermediate"}, Outline(reopened.Xml()))
+        Assert.Equal({"Header", "Inputs", "StartofRun 1", "Intermediate 1", "Intermediate 1"}, Outline(reopened.Xml()))
         Assert.Empty(reopened.Errors())
+
+        ' A document opened again at batch 2, time 0, twice: the file is loaded, batch 1's results
+        ' stay and batch 2's earlier one is dropped.
+        Dim laterBatch() As String = startOfRun.Concat({"Set Time = 1", "UserEvent B1 BSReportNow", "Pause"}).ToArray()
+        Dim batch1 As New HostRun("Pot")
+        batch1.Script(laterBatch)
+        kept = IO.File.ReadAllText(batch1.XmlPath)
+        For Each again In {1, 2}
+            Dim batch2 As New HostRun("Pot", "B1.BatchNumber = 2")
+            IO.File.WriteAllText(batch2.XmlPath, kept)
+            batch2.Script(laterBatch)
+            kept = IO.File.ReadAllText(batch2.XmlPath)
+            Assert.Equal({"Header", "Inputs", "StartofRun 1", "Intermediate 1", "Intermediate 2"}, Outline(batch2.Xml()))
+            Assert.Empty(batch2.Errors())
+        Next
+
+        ' Save As at batch 2: the newly created file gets its header and inputs.
+        Dim lab4 As String = IO.Path.Combine(IO.Path.GetTempPath(), "Lab4.xml")
+        IO.File.Delete(lab4)
+        Dim savedLater As New HostRun("Pot", "B1.BatchNumber = 2")
+        IO.File.Delete(savedLater.XmlPath)
+        savedLater.Script(laterBatch.Concat({"SaveAs Lab4.bsp", "Rewind"}).Concat(laterBatch).ToArray())
+        savedLater.App.Quit()
+        Assert.Equal({"Header", "Inputs", "Intermediate 2"}, Outline(savedLater.Xml(lab4)))
+        Assert.Empty(savedLater.Errors())
     End Sub
 
     ''' <summary>
-    ''' Header, Inputs and the reporting points of the Results, in document order.
+    ''' Header, Inputs and the reporting points of the Results with their batch numbers, in
+    ''' document order, e.g. "StartofRun 1".
     ''' </summary>
     Private Shared Function Outline(ByVal doc As Xml.XmlDocument) As List(Of String)
-        Return doc.SelectNodes("/*/Header | /*/Inputs | /*/Results/ResultPoint/ResultDescription/*").Cast(Of Xml.XmlNode).Select(Function(n) n.Name).ToList()
+        Return doc.SelectNodes("/*/Header | /*/Inputs | /*/Results/ResultPoint").Cast(Of Xml.XmlNode).Select(Function(n) If(n.Name = "ResultPoint", n.SelectSingleNode("ResultDescription/*").Name & " " & n.SelectSingleNode("BatchNumber").InnerText, n.Name)).ToList()
     End Function
 
     <Fact>
