@@ -46,9 +46,9 @@ Public Class Main
             Return oApp
         End Get
         Set(ByVal value As Object)
-            ' The old host is torn down before rebinding. The sink is removed while oApp is still
-            ' set, because removal needs it.
-            If value Is Nothing And Not oApp Is Nothing Then
+            ' The old host is torn down before rebinding to nothing or to another host. The sink is
+            ' removed while oApp is still set, because removal needs it.
+            If Not value Is oApp And Not oApp Is Nothing Then
                 'if running in an unload event, want to make sure this object isn't referenced from outside
                 'Needs to be set to nothing to make sure there aren't extra references after running in ACM
                 oFlow = Nothing
@@ -112,6 +112,10 @@ Public Class Main
             If value Is Nothing And Not oBlock Is Nothing Then
                 'make sure these arent lying around anymore
                 oBlock = Nothing
+                If bEventSinkAdded Then
+                    oApp.RemoveEventSink(Me)
+                    bEventSinkAdded = False
+                End If
                 oApp = Nothing
                 GC.Collect()
             End If
@@ -139,7 +143,9 @@ Public Class Main
             r.ControlContext = blk ' aspenACM.ReportParentBlockVariable
 
             ' SortedList.Add throws on a duplicate name, so a second call for the same block keeps
-            ' the first reporter and only writes the message below.
+            ' the first reporter and only writes the message below. A list released by
+            ' CloseReport, OnOpened, OnNew or OnHasQuit is rebuilt.
+            If cReporters Is Nothing Then cReporters = New SortedList
             cReporters.Add(blk.Name, r)
         Catch er As Exception
             If Not oApp Is Nothing Then
@@ -193,8 +199,8 @@ Public Class Main
         Dim sReportFilePath As String = blk.ReportFilePath.value
         ' If no path is given, it is taken from the file entry. For example, "C:\out\r.txt" gives
         ' "C:\out", and the entry is cut to "r.txt" below. A bare file name gives "", and nothing
-        ' changes.
-        If (sReportFilePath = "") Then sReportFilePath = System.IO.Path.GetDirectoryName(sReportFile)
+        ' changes, and so does an empty file entry.
+        If (sReportFilePath = "" And sReportFile <> "") Then sReportFilePath = System.IO.Path.GetDirectoryName(sReportFile)
         If (sReportFilePath <> "") Then
             ' A path that is missing on this machine is cleared so the report goes to the problem
             ' location. A path that exists but was only taken from the file entry is copied into
@@ -294,6 +300,7 @@ Public Class Main
                 Case "EndTime"
             End Select
         Catch ex As Exception
+            If Not oApp Is Nothing Then oApp.Msg("Error in Cycle Manager (OnUserChangedVariable): " & ex.Message)
         End Try
     End Sub
 
@@ -392,7 +399,8 @@ Public Class Main
 
     Private Sub OnDeletedBlock(ByVal sBlockName) Implements AspenCustomModelerLibrary.IAspenModelerEvents.OnDeletedBlock
         ' A name with no reporter, such as a block that is not a BatchSep, returns Nothing here.
-        ' Remove then does nothing.
+        ' Remove then does nothing. After the list is released there is nothing to remove.
+        If cReporters Is Nothing Then Exit Sub
         Dim r As Reporter = cReporters(sBlockName)
         cReporters.Remove(sBlockName)
         If Not r Is Nothing Then r.Dispose()

@@ -14,6 +14,17 @@ Public Class CycleManagerTests
         run.Script("UserEvent B1 BSReportNow")
         Assert.Equal({"Intermediate"}, run.Points())
         Assert.Contains("Report for Column.bsp", run.ReportText("Column.txt"))
+
+        ' Handed another host, the cycle manager moves its sink there: the first host's events no
+        ' longer reach it.
+        Dim other As New ModelerHost.HostApplication
+        other.Open(run.DocumentPath)
+        run.Manager.Application = other
+        other.UserEvent("B1", "BSStartNextBatch")
+        Assert.Single(other.Messages, "Script BatchSep.OnStartRun ran")
+        run.App.UserEvent("B1", "BSStartNextBatch")
+        Assert.Single(other.Messages, "Script BatchSep.OnStartRun ran")
+        other.Quit()
     End Sub
 
     <Fact>
@@ -228,6 +239,11 @@ Public Class CycleManagerTests
         close.Script("UserEvent B1 BSCloseDocument", "Run", "UserEvent B1 BSOpStepEnd", "Pause")
         Assert.Equal("Paused", close.App.Simulation.State)
         Assert.Equal(0L, New IO.FileInfo(close.XmlPath).Length)
+        ' Handed the application again, the cycle manager makes its reporters afresh.
+        close.Manager.Application = close.App
+        close.Script("Pause")
+        Assert.Equal({"EndofOperatingStep"}, close.Points())
+        Assert.Empty(close.Errors())
 
         For Each action In {"Open Column.bsp", "New", "Quit"}
             Dim run As New HostRun("Column")
@@ -281,5 +297,10 @@ Public Class CycleManagerTests
         Dim given As New HostRun("Column", "B1.ReportFile = """ & folder & "/Given.txt""")
         Assert.Equal(folder, given.Value("B1.ReportFilePath"))
         Assert.Equal("Given.txt", given.Value("B1.ReportFile"))
+
+        ' With neither a file nor a path the block still gets its reporter.
+        Dim neither As New HostRun("Column", "B1.ReportFile = """"", "B1.ReportFilePath = """"")
+        neither.Script("UserEvent B1 BSOpStepEnd", "Pause")
+        Assert.Equal({"EndofOperatingStep"}, neither.Points())
     End Sub
 End Class
