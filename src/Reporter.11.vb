@@ -189,6 +189,9 @@ Partial Friend Class Reporter
                                     curvePredict = measure.MassConcValuesCalc(nTime).value(ovComSpec)
                                     curveAbsRes = measure.AbsResidualsMassConc(nTime).value(ovComSpec)
 
+                                Case Else
+                                    ' A kind with no values of its own writes no row.
+                                    Exit For
                             End Select
 
                             boolNptsInterval = True

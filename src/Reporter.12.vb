@@ -74,7 +74,7 @@ Partial Friend Class Reporter
                 element = BuildDataElement("Output variable charge stream", cPar.OPCharge, False)
                 tab.AppendChild(element)
             Case "Side draw"
-                element = BuildDataElement("Output variable charge stream", cPar.OPSDraw, False)
+                element = BuildDataElement("Output variable side draw", cPar.OPSDraw, False)
                 tab.AppendChild(element)
             Case "Jacket", "Coils", "External exchanger"
                 element = BuildDataElement("Output variable heating/cooling", cPar.OPHTMode, False)

@@ -61,7 +61,7 @@ Partial Class Reporter
                     tab.AppendChild(node)
                 End If
                 scarg = ControlContext.resolve(route).TriggerCond
-                node = BuildDataElement("Component", scarg, False)
+                node = BuildDataElement("Condition", scarg, False)
                 tab.AppendChild(node)
 
                 ' Picks the threshold that matches the watched variable. A variable not listed
@@ -144,7 +144,7 @@ Partial Class Reporter
                     tab.AppendChild(node)
                 End If
                 scarg = ControlContext.resolve(route & ".TriggerCond(" & index & ")")
-                node = BuildDataElement("Component", scarg, False)
+                node = BuildDataElement("Condition", scarg, False)
                 tab.AppendChild(node)
 
                 Select Case tempstr

@@ -84,7 +84,7 @@ Partial Friend Class Reporter
 
             'Pressure
             If d = 3 Then Units.Add(temp2.P.units("CurrentUnits"))
-            Pres.Add(temp2.P.value("CurrentUnits"))
+            Pres.Add(FormatValue(temp2.P.value("CurrentUnits")))
 
 
             'vapor fraction
@@ -92,7 +92,7 @@ Partial Friend Class Reporter
             ' Streams whose valid phases lack "Vapor-Liquid" report a vapor fraction of 0.0
             ' instead of reading Vf.
             If Phases.Contains("Vapor-Liquid") Then
-                Vfrac.Add(temp2.Vf.value)
+                Vfrac.Add(FormatValue(temp2.Vf.value))
             Else
                 Vfrac.Add(0.0)
             End If

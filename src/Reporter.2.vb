@@ -153,11 +153,13 @@ Partial Friend Class Reporter
             ' both.
             rkey = Registry.LocalMachine.OpenSubKey("Software\AspenTech\AMSystem\" & ver(0) & "." & ver(1) & "\Dir", False)
             sXSLLocation = rkey.GetValue("Bin")
+            rkey.Close()
             Try
                 ' The product version is optional. If its key is missing, the application version
                 ' is used instead.
                 rkey = Registry.LocalMachine.OpenSubKey("Software\Aspentech\Setup\Products\BSP" & ver(0) & ver(1))
                 sATProductVersion = rkey.GetValue("ATProductVersion")
+                rkey.Close()
             Catch ex As Exception
                 sATProductVersion = ControlContext.Application.Version
             End Try

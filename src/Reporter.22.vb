@@ -594,9 +594,12 @@ Partial Friend Class Reporter
 
         Select Case [ctype]
             Case "Total"
-                val = conddata.QCond
-                node = BuildDataElement("Condensing duty", val, True)
-                tab.AppendChild(node)
+                ' With a subcooling spec the condensing duty is written below.
+                If cspec = "None" Then
+                    val = conddata.QCond
+                    node = BuildDataElement("Condensing duty", val, True)
+                    tab.AppendChild(node)
+                End If
             Case "Partial"
                 If Cond3Spec = "Coolant temperature" Then
                     val = conddata.TCoolIn

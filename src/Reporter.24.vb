@@ -29,9 +29,12 @@ Partial Friend Class Reporter
 
         Select Case [ctype]
             Case "Total"
-                val = conddata.QCond
-                node = BuildDataElement("Condensing duty", val, True)
-                tab.appendChild(node)
+                ' With a subcooling spec the condensing duty is written below.
+                If cspec = "None" Then
+                    val = conddata.QCond
+                    node = BuildDataElement("Condensing duty", val, True)
+                    tab.appendChild(node)
+                End If
             Case "Partial"
                 ' The coolant inlet and outlet temperatures are written only when a Partial
                 ' condenser is specified by coolant temperature.

@@ -263,6 +263,7 @@ Private Function FormatValue(ByVal value As Double) As String
       If CInt(reg.GetValue("SigFig")) < 1 Then
         SigFig = 6
       End If
+      reg.Close()
 
     Catch ex As Exception
       SigFig = 6
@@ -324,6 +325,7 @@ Private Function FormatValue(ByVal value As Double) As String
       Else
           PixelsPerInch = g.DpiY
       End If
+      g.Dispose()
 
       ' At 96 pixels per inch, 1440 twips gives 96 pixels.
       Return CInt(Twips / 1440 * PixelsPerInch)
@@ -347,6 +349,7 @@ Private Function FormatValue(ByVal value As Double) As String
       Else
           PixelsPerInch = g.DpiY
       End If
+      g.Dispose()
 
       inches = Pixels / PixelsPerInch
       Return CInt(inches * 1440)

@@ -244,6 +244,9 @@ Partial Class Reporter
 
                                 Case "Mole flow"
                                     measValue = meas.MoleFlowValues(idx).value("CurrentUnits")
+                                Case Else
+                                    ' A kind with no values of its own gets an empty cell.
+                                    Exit For
                             End Select
                             inrow = True
                             ' Only the first matching point is used. Any later point within the

@@ -39,6 +39,14 @@ Public Class ReporterTests
         Dim forms() As String = Names(simulating.Xml().SelectNodes("//Inputs/InputForm"))
         Assert.Contains("EXP1", forms)
         Assert.DoesNotContain("FIT1", forms)
+
+        ' A kind of measurement with no values of its own gets blank cells and no data rows.
+        Dim fraction As New HostRun("Pot", "B1.Experiments(""EXP1"").Measurements(""M2"").Measurement = ""Mole fraction""")
+        fraction.Script("UserEvent B1 BSReportNow")
+        inputs = fraction.Xml().SelectSingleNode("//Inputs")
+        Dim cells = inputs.SelectNodes("InputForm[@Name='EXP1']//Table[@Name='Measurements']/Row[position() > 5]/RowDataElement[@ColNumber='4']").Cast(Of XmlNode)
+        Assert.Equal(Enumerable.Repeat("", 6), cells.Select(Function(c) c.InnerText))
+        Assert.Equal(2, inputs.SelectNodes("InputForm[@Name='FIT1']/Tab/Table[preceding-sibling::DataElement[1]/Value='Mole fraction']/*").Count)
     End Sub
 
     <Fact>
@@ -116,6 +124,9 @@ Public Class ReporterTests
         Assert.Equal("PALL", DataValue(packing, "Packing type"))
         Assert.Equal("0.9", DataValue(packing, "Stichlmair constant 2"))
         Assert.Equal({"Condenser", "Second Condenser", "Reflux", "Reflux Level"}, Names(inputs.SelectNodes("InputForm[@Name='Overhead']/Tab")))
+        Dim cut3 As XmlNode = inputs.SelectSingleNode("InputForm[@Name='Cut3']")
+        Assert.Equal("ETHANOL", DataValue(cut3, "Component"))
+        Assert.Equal("Less than", DataValue(cut3, "Condition"))
 
         ' A code with no entry in the option tables is shown blank.
         Dim unknown As New HostRun("Column", "B1.InternalsSections(3).DeckThck = 9", "B1.InternalsSections(4).PackMtrl = 9")
