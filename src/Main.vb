@@ -525,7 +525,9 @@ Public Class Main
     End Sub
 
     Private Sub OnRewindorCopyValues() Implements AspenCustomModelerLibrary.IAspenModelerEvents.OnRewindorCopyValues
-        ' Every reporter restarts, the same as on the BSRestart user event.
+        ' Every reporter restarts, the same as on the BSRestart user event. After the list is
+        ' released there is none.
+        If cReporters Is Nothing Then Exit Sub
         For Each r As Reporter In cReporters.Values
             r.Restart()
         Next
@@ -707,6 +709,7 @@ Public Class Main
                     End If
 
                 Case "BSRestart"
+                    If cReporters Is Nothing Then Exit Select
                     For Each r As Reporter In cReporters.Values
                         r.Restart()
                     Next
