@@ -2,11 +2,9 @@ Option Strict Off
 Option Explicit On
 
 Imports System.Xml
-Imports BatchSepUI
 
 
 Partial Class Reporter
-    Implements IDisposable
 
 
     Private Sub PopulateChargeStreamMainTab(ByRef tab As XmlNode, ByVal csName As String)

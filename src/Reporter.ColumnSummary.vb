@@ -1,10 +1,7 @@
 Imports System.Xml
 
 Partial Friend Class Reporter
-    Implements IDisposable
 
-#Region " Private Methods "
-#Region " Public Methods "
     ''' <summary>
     ''' Builds the column table: a header of quantity labels, the total-holdup row, then one holdup
     ''' row and one composition row per component.
@@ -178,8 +175,5 @@ Partial Friend Class Reporter
         Next
         SetWidth(t)
     End Sub
-
-#End Region
-#End Region
 
 End Class

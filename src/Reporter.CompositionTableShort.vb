@@ -5,7 +5,6 @@ Imports System.Text.RegularExpressions
 Imports System.Xml
 
 Partial Friend Class Reporter
-    Implements IDisposable
 
     ''' <summary>
     ''' Appends one table of per-stage compositions for the component window StartCol to

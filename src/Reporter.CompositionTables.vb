@@ -5,7 +5,6 @@ Imports System.Text.RegularExpressions
 Imports System.Xml
 
 Partial Friend Class Reporter
-	Implements IDisposable
 
 #Region " Reporter Methods "
 

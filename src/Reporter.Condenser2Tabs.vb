@@ -1,7 +1,5 @@
 Imports System.Xml
-Imports BatchSepUI
 Partial Friend Class Reporter
-    Implements IDisposable
 
     '----------------------------------------------------------------------------------------------------------
     'PopulateCoolingTab2

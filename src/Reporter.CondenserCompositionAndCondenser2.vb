@@ -4,10 +4,8 @@ Imports System.Collections
 Imports System.IO
 Imports System.Xml
 Imports System.Xml.XPath
-Imports mCDP = BatchSepUI.ClassDataPassing
 
 Partial Friend Class Reporter
-    Implements IDisposable
 
     ''' <summary>
     ''' Builds one composition table on tab, covering components StartCol to StartCol + NCols - 1

@@ -6,10 +6,8 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Xml
 Imports System.Xml.XPath
-Imports BatchSepUI
 
 Partial Friend Class Reporter
-    Implements IDisposable
     Private Sub BuildControllers(ByRef head As XmlNode)
         Dim cnode, t As XmlNode
         Dim userControllers As Object = ControlContext.UserControllers.value

@@ -1,7 +1,6 @@
 Imports System.Text.RegularExpressions
 
 Partial Class Reporter
-    Implements IDisposable
 
     ''' <summary>
     ''' Adds one composition table to tab covering the components at positions StartCol to

@@ -5,11 +5,6 @@ Imports VB = Microsoft.VisualBasic
 Imports System.Xml
 
 Partial Friend Class Reporter
-    Implements IDisposable
-
-#Region "Properties"
-
-#End Region
 
 #Region "Populate Tabs"
     ''' <summary>

@@ -2,7 +2,6 @@ Imports System.Math
 Imports System.Xml
 
 Partial Friend Class Reporter
-    Implements IDisposable
 
     ''' <summary>
     ''' Appends one page of the drum composition table, covering the components at zero-based

@@ -1,7 +1,5 @@
-Imports BatchSepUI
 
 Partial Class Reporter
-    Implements IDisposable
 
     ''' <summary>
     ''' Writes the end condition of the cycle step at route into tab. Elements are appended in call

@@ -1,14 +1,7 @@
 Imports System.Windows.Forms
 Imports System.Xml
 
-Imports BSPCycleManager.CommonConstants
-Imports BSPCycleManager.Reporter
-Imports BatchSepUI.CustomExceptions
-Imports BSPCycleManager.Nodes
-
 Partial Class Reporter
-
-    Implements IDisposable
 
 #Region "Experiment Tab population"
 

@@ -5,13 +5,6 @@ Imports System.Text.RegularExpressions
 Imports Microsoft.Win32
 Imports AspenCustomModelerLibrary
 Partial Friend Class Reporter
-    Implements IDisposable
-    '_____________________________________________________________
-    '=====================Member Data============================
-    'XSL Transform File Locations
-    'Reporting Directory
-    'Variables
-
 
     '--------------------------File Catch ----------------------------------
     Private Function ClaimFile(ByVal fName As String) As FileStream

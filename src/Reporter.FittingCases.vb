@@ -1,7 +1,6 @@
 Imports System.Xml
 
 Partial Friend Class Reporter
-    Implements IDisposable
 
     ''' <summary>
     ''' Adds one node per fitting case, then fills it with three tabs. The order of the AppendChild

@@ -1,5 +1,4 @@
 Partial Friend Class Reporter
-    Implements IDisposable
 
 #Region " Receiver Populates "
 

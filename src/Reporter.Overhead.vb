@@ -1,13 +1,6 @@
 Imports System.Xml
 
 Partial Friend Class Reporter
-  Implements IDisposable
-
-  ''' <summary>
-  ''' Members are reached through late binding, so every member used below is looked up at run time.
-  ''' A missing or misspelled member raises an error only when its branch runs. Must be set before
-  ''' any tab is populated.
-  ''' </summary>
 
   ''' <summary>
   ''' Writes the second condenser's rows into tab in a fixed order: type, then the partial

@@ -2,10 +2,8 @@ Option Strict Off
 Option Explicit On
 
 Imports System.Xml
-Imports BatchSepUI
 
 Partial Friend Class Reporter
-	Implements IDisposable
 		
 	''' <summary>
 	''' Fills the pot main results tab with scalar results, then one table of holdups and

@@ -1,8 +1,6 @@
-Imports BatchSepUI
 Imports System.Xml
 
 Partial Friend Class Reporter
-    Implements IDisposable
 
     ''' <summary>
     ''' Appends a "Predicted vs Measured" block for each active experiment of the named fitting case

@@ -1,5 +1,5 @@
 Imports System.Text.RegularExpressions
-Partial Friend Class Reporter : Implements IDisposable
+Partial Friend Class Reporter
     Private Function BuildPressureHoldups() As Xml.XmlNode
         Dim frm As Xml.XmlNode, tab As Xml.XmlNode
         frm = BuildInputForm("Pressure Holdups", "")

@@ -1,5 +1,4 @@
 Partial Friend Class Reporter
-    Implements IDisposable
 
     ''' <summary>
     ''' Fills a tab with the per-stage holdup table: a header row, a units row, then one row per

@@ -2,7 +2,6 @@ Imports System.Text.RegularExpressions
 Imports System.Xml
 
 Partial Friend Class Reporter
-	Implements IDisposable
 
 	''' <summary>
 	''' Tabs appear in the order they are appended: TPFQ, Reactions, Composition, Holdup,

@@ -3,13 +3,11 @@ Option Explicit On
 
 Imports System.Xml
 Imports System.Runtime.InteropServices
-Imports BatchSepUI
 Imports System.windows.forms
 Imports System.Text.RegularExpressions
 
 
 Partial Friend Class Reporter
-    Implements IDisposable
 
 
 #Region "Distillate tab"

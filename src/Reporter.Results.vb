@@ -3,17 +3,6 @@ Imports AspenCustomModelerLibrary
 Imports System.Text.RegularExpressions
 
 Partial Friend Class Reporter
-    Implements IDisposable
-
-#Region "Private Declarations"
-
-
-#End Region
-
-#Region "Properties"
-
-
-#End Region
 
 #Region "Data Collection Functions"
 

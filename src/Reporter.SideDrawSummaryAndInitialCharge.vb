@@ -1,7 +1,6 @@
 Imports System.Xml
 
 Partial Friend Class Reporter
-    Implements IDisposable
 
 #Region " Summary Side Draws Tab "
     ''' <summary>

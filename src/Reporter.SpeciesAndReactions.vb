@@ -1,8 +1,6 @@
 Imports System.Xml
-Imports BatchSepUI
 
 Partial Class Reporter
-    Implements IDisposable
 
     ''' <summary>
     ''' Adds the property option to the tab. For rigorous properties it lists only component names.

@@ -1,9 +1,7 @@
 Imports System.Xml
 Imports System.Runtime.InteropServices
-Imports BatchSepUI
 
 Partial Friend Class Reporter
-  Implements IDisposable
 
 Private Sub PopulateControllerMainTab(ByRef tab As XmlNode)
   Dim rowData As XmlNode

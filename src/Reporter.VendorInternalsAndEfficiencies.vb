@@ -1,5 +1,4 @@
 Partial Friend Class Reporter
-    Implements IDisposable
 
     Private Sub PopulateVendorTrayDowncomers(ByRef tab As Xml.XmlNode, ByRef sect As Object, cTray As BatchSep.TPSARTray)
         Dim nTrayType As Integer = sect.TrayType.value

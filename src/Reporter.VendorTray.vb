@@ -3,7 +3,6 @@ Imports System.Windows.Forms
 Imports System.Xml.XPath
 
 Partial Friend Class Reporter
-    Implements IDisposable
 
 #Region "Post-Population"
 #Region "Vendor Specific Form Population"

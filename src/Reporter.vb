@@ -1,7 +1,6 @@
 Imports System.Xml
 Imports System.Drawing.Printing
 Imports AspenCustomModelerLibrary
-Imports BatchSepUI
 
 Partial Friend Class Reporter
    Implements IDisposable
