@@ -48,8 +48,8 @@ Partial Friend Class Reporter
         Dim Names, Molar, Mass, Volume, Temp, Pres, Vfrac, TotMol, TotMass, TotVol, Units As New ArrayList
         Dim Phases As String
 
-        Dim temp2 As Object
-        Dim atempval As Object
+        Dim charge As Object
+        Dim cumCharge As Object
 
         For Each Chargestream In Chargestreams
 
@@ -64,55 +64,55 @@ Partial Friend Class Reporter
             cName = "Charge(""" & Chargestream & """)"
             ' The stream name is placed inside quotes in a resolve expression. The cumulative
             ' lookups below build their expressions the same way.
-            temp2 = Me.ControlContext.resolve(cName)
+            charge = Me.ControlContext.resolve(cName)
 
             'molar flow
-            If d = 3 Then Units.Add(temp2.F.units("CurrentUnits"))
-            Molar.Add(FormatValue(temp2.F.value("CurrentUnits")))
+            If d = 3 Then Units.Add(charge.F.units("CurrentUnits"))
+            Molar.Add(FormatValue(charge.F.value("CurrentUnits")))
 
             'Mass flow
-            If d = 3 Then Units.Add(temp2.Fm.units("CurrentUnits"))
-            Mass.Add(FormatValue(temp2.Fm.value("CurrentUnits")))
+            If d = 3 Then Units.Add(charge.Fm.units("CurrentUnits"))
+            Mass.Add(FormatValue(charge.Fm.value("CurrentUnits")))
 
             'Volume flow
-            If d = 3 Then Units.Add(temp2.Fv.units("CurrentUnits"))
-            Volume.Add(FormatValue(temp2.Fv.value("CurrentUnits")))
+            If d = 3 Then Units.Add(charge.Fv.units("CurrentUnits"))
+            Volume.Add(FormatValue(charge.Fv.value("CurrentUnits")))
 
             'Temperature
-            If d = 3 Then Units.Add(temp2.T.units("CurrentUnits"))
-            Temp.Add(FormatValue(temp2.T.value("CurrentUnits")))
+            If d = 3 Then Units.Add(charge.T.units("CurrentUnits"))
+            Temp.Add(FormatValue(charge.T.value("CurrentUnits")))
 
             'Pressure
-            If d = 3 Then Units.Add(temp2.P.units("CurrentUnits"))
-            Pres.Add(FormatValue(temp2.P.value("CurrentUnits")))
+            If d = 3 Then Units.Add(charge.P.units("CurrentUnits"))
+            Pres.Add(FormatValue(charge.P.value("CurrentUnits")))
 
 
             'vapor fraction
-            Phases = temp2.ValidPhases.value
+            Phases = charge.ValidPhases.value
             ' Streams whose valid phases lack "Vapor-Liquid" report a vapor fraction of 0.0
             ' instead of reading Vf.
             If Phases.Contains("Vapor-Liquid") Then
-                Vfrac.Add(FormatValue(temp2.Vf.value))
+                Vfrac.Add(FormatValue(charge.Vf.value))
             Else
                 Vfrac.Add(0.0)
             End If
 
             'total moles
-            atempval = Me.ControlContext.resolve("MCumCharge(""" & Chargestream & """)")
+            cumCharge = Me.ControlContext.resolve("MCumCharge(""" & Chargestream & """)")
             ' The cumulative totals add units 5, 6 and 7. Vapor fraction adds none, so it has no
             ' slot in Units.
-            If d = 3 Then Units.Add(atempval.units("CurrentUnits"))
-            TotMol.Add(FormatValue(atempval.value("CurrentUnits")))
+            If d = 3 Then Units.Add(cumCharge.units("CurrentUnits"))
+            TotMol.Add(FormatValue(cumCharge.value("CurrentUnits")))
 
             'Mass
-            atempval = Me.ControlContext.resolve("MmCumCharge(""" & Chargestream & """)")
-            If d = 3 Then Units.Add(atempval.units("CurrentUnits"))
-            TotMass.Add(FormatValue(atempval.value("CurrentUnits")))
+            cumCharge = Me.ControlContext.resolve("MmCumCharge(""" & Chargestream & """)")
+            If d = 3 Then Units.Add(cumCharge.units("CurrentUnits"))
+            TotMass.Add(FormatValue(cumCharge.value("CurrentUnits")))
 
             'Volume
-            atempval = Me.ControlContext.resolve("VCumCharge(""" & Chargestream & """)")
-            If d = 3 Then Units.Add(atempval.units("CurrentUnits"))
-            TotVol.Add(FormatValue(atempval.value("CurrentUnits")))
+            cumCharge = Me.ControlContext.resolve("VCumCharge(""" & Chargestream & """)")
+            If d = 3 Then Units.Add(cumCharge.units("CurrentUnits"))
+            TotVol.Add(FormatValue(cumCharge.value("CurrentUnits")))
 
             d = d + 1
 

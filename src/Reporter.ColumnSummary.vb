@@ -10,7 +10,7 @@ Partial Friend Class Reporter
         Dim n, t As XmlNode, o
         Dim RB As String = ControlContext.ResultsBasis.value
         Dim PH As String = ControlContext.PressureHoldups.value
-        Dim RDDefined As Boolean = False
+        Dim hasVapor As Boolean = False
         Dim NStages As Int32 = ControlContext.NStageAct.value
         Dim RD As String = ControlContext.RefluxDrum.value
         Dim cList = ControlContext.ComponentList.components
@@ -18,16 +18,16 @@ Partial Friend Class Reporter
         Dim tR As XmlNode
         Dim I3 As Int32
         Dim t2 As String
-        Dim aQs As New ArrayList
-        Dim aQii As New ArrayList
-        Dim aQi As New ArrayList, aQic As ArrayList
-        Dim aQc As New ArrayList
-        Dim aQcc As New ArrayList
+        Dim columnNames As New ArrayList
+        Dim totalRow As New ArrayList
+        Dim holdupRows As New ArrayList, holdupRow As ArrayList
+        Dim compositionRows As New ArrayList
+        Dim compositionRow As New ArrayList
         Dim base, subscr As String
-        Dim l As New ArrayList
+        Dim paths As New ArrayList
 
         ' Vapor holdups are listed only when pressure holdups are "Calculated".
-        If PH = "Calculated" Then RDDefined = True
+        If PH = "Calculated" Then hasVapor = True
 
         If RB = "Mole" Then
             base = "M"
@@ -35,46 +35,46 @@ Partial Friend Class Reporter
             base = "Mm"
         End If
         ' build quantity lists
-        l.Add(base & "Total") : aQs.Add("Total")
-        l.Add("Pot." & base & "l") : aQs.Add("Pot Liquid")
-        If RDDefined Then l.Add("Pot." & base & "v") : aQs.Add("Pot Vapor")
+        paths.Add(base & "Total") : columnNames.Add("Total")
+        paths.Add("Pot." & base & "l") : columnNames.Add("Pot Liquid")
+        If hasVapor Then paths.Add("Pot." & base & "v") : columnNames.Add("Pot Vapor")
         ' Tray/packing columns appear only with more than two stages.
         If NStages > 2 Then
-            l.Add(base & "lStages") : aQs.Add("Tray/Packing Liquid")
-            If RDDefined Then l.Add(base & "vStages") : aQs.Add("Tray/Packing Vapor")
+            paths.Add(base & "lStages") : columnNames.Add("Tray/Packing Liquid")
+            If hasVapor Then paths.Add(base & "vStages") : columnNames.Add("Tray/Packing Vapor")
         End If
-        If RD = "Yes" Then l.Add("Drum(1)." & base & "l") : aQs.Add("Reflux Drum")
+        If RD = "Yes" Then paths.Add("Drum(1)." & base & "l") : columnNames.Add("Reflux Drum")
 
         ' Only the first quantity's units fill the Units column; later quantities add values only.
         I3 = 1
-        aQii.Add("Total")
-        For Each j In l
+        totalRow.Add("Total")
+        For Each j In paths
             o = ControlContext.resolve(j)
-            If I3 = 1 Then aQii.Add(o.units("CurrentUnits"))
-            aQii.Add(FormatValue(o.value("CurrentUnits"))) : I3 = I3 + 1
+            If I3 = 1 Then totalRow.Add(o.units("CurrentUnits"))
+            totalRow.Add(FormatValue(o.value("CurrentUnits"))) : I3 = I3 + 1
         Next j
 
-        ' Keep this order and these conditions the same as aQs, or values fall under the wrong
-        ' headers.
-        l.Clear()
-        l.Add(base & "cTotal")
-        l.Add("Pot." & base & "lc")
-        If RDDefined Then l.Add("Pot." & base & "vc")
+        ' Keep this order and these conditions the same as columnNames, or values fall under the
+        ' wrong headers.
+        paths.Clear()
+        paths.Add(base & "cTotal")
+        paths.Add("Pot." & base & "lc")
+        If hasVapor Then paths.Add("Pot." & base & "vc")
         ' In a single-line If, the second If is part of the first one's statements, so vapor
         ' stages also need NStages > 2.
-        If NStages > 2 Then l.Add(base & "lcStages") : If RDDefined Then l.Add(base & "vcStages")
-        If RD = "Yes" Then l.Add("Drum(1)." & base & "c")
+        If NStages > 2 Then paths.Add(base & "lcStages") : If hasVapor Then paths.Add(base & "vcStages")
+        If RD = "Yes" Then paths.Add("Drum(1)." & base & "c")
         For Each j In cList
-            aQic = New ArrayList
-            aQi.Add(aQic)
-            aQic.Add(j)
+            holdupRow = New ArrayList
+            holdupRows.Add(holdupRow)
+            holdupRow.Add(j)
             I3 = 1
-            For Each i In l
+            For Each i In paths
                 ' With i = "Pot.Mlc" and component "Water", this gives Pot.Mlc("Water").
                 s = i & "(""" & j & """)"
                 o = ControlContext.resolve(s)
-                If I3 = 1 Then aQic.Add(o.units("CurrentUnits"))
-                aQic.Add(FormatValue(o.value("CurrentUnits"))) : I3 = I3 + 1
+                If I3 = 1 Then holdupRow.Add(o.units("CurrentUnits"))
+                holdupRow.Add(FormatValue(o.value("CurrentUnits"))) : I3 = I3 + 1
             Next i
         Next j
 
@@ -83,23 +83,23 @@ Partial Friend Class Reporter
         Else
             subscr = "m"
         End If
-        l.Clear()
-        l.Add("Z" & subscr & "Total")
-        l.Add("Pot.x" & subscr)
-        If RDDefined Then l.Add("Pot.y" & subscr)
+        paths.Clear()
+        paths.Add("Z" & subscr & "Total")
+        paths.Add("Pot.x" & subscr)
+        If hasVapor Then paths.Add("Pot.y" & subscr)
         ' As above, the y stages column is added only when NStages > 2 as well.
-        If NStages > 2 Then l.Add("x" & subscr & "Stages") : If RDDefined Then l.Add("y" & subscr & "Stages")
-        If RD = "Yes" Then l.Add("Drum(1).x" & subscr)
+        If NStages > 2 Then paths.Add("x" & subscr & "Stages") : If hasVapor Then paths.Add("y" & subscr & "Stages")
+        If RD = "Yes" Then paths.Add("Drum(1).x" & subscr)
         For Each j In cList
-            aQcc = New ArrayList
-            aQc.Add(aQcc)
-            aQcc.Add(j)
+            compositionRow = New ArrayList
+            compositionRows.Add(compositionRow)
+            compositionRow.Add(j)
             I3 = 1
-            For Each i In l
+            For Each i In paths
                 s = i & "(""" & j & """)"
                 o = ControlContext.resolve(s)
-                If I3 = 1 Then aQcc.Add(o.units("CurrentUnits"))
-                aQcc.Add(FormatValue(o.value("CurrentUnits"))) : I3 = I3 + 1
+                If I3 = 1 Then compositionRow.Add(o.units("CurrentUnits"))
+                compositionRow.Add(FormatValue(o.value("CurrentUnits"))) : I3 = I3 + 1
             Next i
         Next j
 
@@ -115,7 +115,7 @@ Partial Friend Class Reporter
         n = BuildRowDataElement(2, "Units", "Units")
         tR.AppendChild(n)
         I3 = 3
-        For Each i In aQs
+        For Each i In columnNames
             n = BuildRowDataElement(I3, i, "")
             tR.AppendChild(n)
             I3 += 1
@@ -123,7 +123,7 @@ Partial Friend Class Reporter
         tR = xDoc.CreateElement("Row")
         t.AppendChild(tR)
         I3 = 1
-        For Each i In aQii
+        For Each i In totalRow
             n = BuildRowDataElement(I3, i, "")
             tR.AppendChild(n)
             I3 += 1
@@ -136,16 +136,16 @@ Partial Friend Class Reporter
         n = BuildRowDataElement(2, "", "")
         tR.AppendChild(n)
         I3 = 3
-        For Each i In aQs
+        For Each i In columnNames
             n = BuildRowDataElement(I3, "", "")
             tR.AppendChild(n)
             I3 += 1
         Next
-        For Each aQic In aQi
+        For Each holdupRow In holdupRows
             tR = xDoc.CreateElement("Row")
             t.AppendChild(tR)
             I3 = 1
-            For Each t2 In aQic
+            For Each t2 In holdupRow
                 n = BuildRowDataElement(I3, t2, "")
                 tR.AppendChild(n)
                 I3 += 1
@@ -158,16 +158,16 @@ Partial Friend Class Reporter
         n = BuildRowDataElement(2, "", "")
         tR.AppendChild(n)
         I3 = 3
-        For Each i In aQs
+        For Each i In columnNames
             n = BuildRowDataElement(I3, "", "")
             tR.AppendChild(n)
             I3 += 1
         Next
-        For Each aQic In aQc
+        For Each compositionRow In compositionRows
             tR = xDoc.CreateElement("Row")
             t.AppendChild(tR)
             I3 = 1
-            For Each t2 In aQic
+            For Each t2 In compositionRow
                 n = BuildRowDataElement(I3, t2, "")
                 tR.AppendChild(n)
                 I3 += 1

@@ -23,26 +23,27 @@ Partial Class Reporter
         Dim CondenserType As String = ControlContext.Condenser.condensertype.value
         ' A second condenser is detected by this substring in the first condenser's type text, not
         ' by a separate setting.
-        Dim CondenserPresent As Boolean = Regex.IsMatch(CondenserType, "2nd condenser")
+        Dim C2 As Boolean = Regex.IsMatch(CondenserType, "2nd condenser")
         Dim HasPartialCondenser As Boolean
         Dim key As String
         Dim temptable, temprow As Xml.XmlNode
         Dim colCount As Integer
 
-        Dim lst, lst2, lst3, lst4, lst5, lst6, lst7, lst8, lst9 As ArrayList
-        lst = New ArrayList
-        lst2 = New ArrayList
-        lst3 = New ArrayList
-        lst4 = New ArrayList
-        lst5 = New ArrayList
-        lst6 = New ArrayList
-        lst7 = New ArrayList
-        lst8 = New ArrayList
-        lst9 = New ArrayList
+        Dim compNames, liquidComp, liquid1Comp, liquid2Comp, vaporComp As ArrayList
+        Dim c2LiquidComp, c2Liquid1Comp, c2Liquid2Comp, c2VaporComp As ArrayList
+        compNames = New ArrayList
+        liquidComp = New ArrayList
+        liquid1Comp = New ArrayList
+        liquid2Comp = New ArrayList
+        c2LiquidComp = New ArrayList
+        c2Liquid1Comp = New ArrayList
+        c2Liquid2Comp = New ArrayList
+        vaporComp = New ArrayList
+        c2VaporComp = New ArrayList
 
         ' With a second condenser, the partial/vapour decision comes from Condenser2(1), so the
         ' first condenser's own type no longer matters here.
-        If CondenserPresent Then
+        If C2 Then
             HasPartialCondenser = Regex.IsMatch(ControlContext.Condenser2(1).condensertype.value, "^(Partial)")
         Else
             HasPartialCondenser = Regex.IsMatch(CondenserType, "^(Partial)")
@@ -52,8 +53,8 @@ Partial Class Reporter
 
         For Each comp In compList
             ' Every list gains at most one entry per component in this same pass, so index c
-            ' refers to the same component in lst and in each value list that is filled.
-            lst.Add(comp)
+            ' refers to the same component in compNames and in each value list that is filled.
+            compNames.Add(comp)
             If VLE2P Then
                 ' Any basis other than exactly "Mole" reads the Zmn (mass) keys.
                 If basis = "Mole" Then
@@ -64,64 +65,64 @@ Partial Class Reporter
                 ' The key addresses the first entry of a result array, e.g. LiqDist(1).Zn("water")
                 ' for a component named water.
                 value = ControlContext.resolve(key)
-                lst2.Add(FormatValue(value.value))
-                If CondenserPresent Then
+                liquidComp.Add(FormatValue(value.value))
+                If C2 Then
                     If basis = "Mole" Then
                         key = "C2LiqDist(1).Zn(""" + comp + """)"
                     Else
                         key = "C2LiqDist(1).Zmn(""" + comp + """)"
                     End If
                     value = ControlContext.resolve(key)
-                    lst5.Add(FormatValue(value.value))
+                    c2LiquidComp.Add(FormatValue(value.value))
                 End If
             Else
                 If basis = "Mole" Then
                     key = "Liq1Dist(1).Zn(""" + comp + """)"
                     value = ControlContext.resolve(key)
-                    lst3.Add(FormatValue(value.value))
+                    liquid1Comp.Add(FormatValue(value.value))
                     key = "Liq2Dist(1).Zn(""" + comp + """)"
                     value = ControlContext.resolve(key)
-                    lst4.Add(FormatValue(value.value))
+                    liquid2Comp.Add(FormatValue(value.value))
                 Else
                     key = "Liq1Dist(1).Zmn(""" + comp + """)"
                     value = ControlContext.resolve(key)
-                    lst3.Add(FormatValue(value.value))
+                    liquid1Comp.Add(FormatValue(value.value))
                     key = "Liq2Dist(1).Zmn(""" + comp + """)"
                     value = ControlContext.resolve(key)
-                    lst4.Add(FormatValue(value.value))
+                    liquid2Comp.Add(FormatValue(value.value))
                 End If
-                If CondenserPresent Then
+                If C2 Then
                     If basis = "Mole" Then
                         key = "C2Liq1Dist(1).Zn(""" + comp + """)"
                         value = ControlContext.resolve(key)
-                        lst6.Add(FormatValue(value.value))
+                        c2Liquid1Comp.Add(FormatValue(value.value))
                         key = "C2Liq2Dist(1).Zn(""" + comp + """)"
                         value = ControlContext.resolve(key)
-                        lst7.Add(FormatValue(value.value))
+                        c2Liquid2Comp.Add(FormatValue(value.value))
                     Else
                         key = "C2Liq1Dist(1).Zmn(""" + comp + """)"
                         value = ControlContext.resolve(key)
-                        lst6.Add(FormatValue(value.value))
+                        c2Liquid1Comp.Add(FormatValue(value.value))
                         key = "C2Liq2Dist(1).Zmn(""" + comp + """)"
                         value = ControlContext.resolve(key)
-                        lst7.Add(FormatValue(value.value))
+                        c2Liquid2Comp.Add(FormatValue(value.value))
                     End If
                 End If
             End If
-            ' The two vapour rows exclude each other. lst9 (second condenser) is filled only when
-            ' that condenser is present and partial. lst8 (first condenser) is filled only when
+            ' The two vapour rows exclude each other. c2VaporComp (second condenser) is filled only when
+            ' that condenser is present and partial. vaporComp (first condenser) is filled only when
             ' there is no second condenser.
-            If CondenserPresent Then
+            If C2 Then
                 If HasPartialCondenser Then
                     ' Vapor composition condenser 2
                     If basis = "Mole" Then
                         key = "C2VapDist(1).Zn(""" + comp + """)"
                         value = ControlContext.resolve(key)
-                        lst9.Add(FormatValue(value.value))
+                        c2VaporComp.Add(FormatValue(value.value))
                     Else
                         key = "C2VapDist(1).Zmn(""" + comp + """)"
                         value = ControlContext.resolve(key)
-                        lst9.Add(FormatValue(value.value))
+                        c2VaporComp.Add(FormatValue(value.value))
                     End If
                 End If
             Else
@@ -130,11 +131,11 @@ Partial Class Reporter
                     If basis = "Mole" Then
                         key = "VapDist(1).Zn(""" + comp + """)"
                         value = ControlContext.resolve(key)
-                        lst8.Add(FormatValue(value.value))
+                        vaporComp.Add(FormatValue(value.value))
                     Else
                         key = "VapDist(1).Zmn(""" + comp + """)"
                         value = ControlContext.resolve(key)
-                        lst8.Add(FormatValue(value.value))
+                        vaporComp.Add(FormatValue(value.value))
                     End If
                 End If
             End If
@@ -161,8 +162,8 @@ Partial Class Reporter
         ' The header row is always written, even when the component list is empty and no data rows
         ' follow.
         colCount = 2
-        For c = 0 To lst.Count - 1
-            comp = lst(c)
+        For c = 0 To compNames.Count - 1
+            comp = compNames(c)
             ' Example: with 10 components, StartCol 4 and NCols 4, components 4 to 7 are shown in
             ' cells 2 to 5. A StartCol past the last component gives a header with only the label
             ' cell.
@@ -175,7 +176,7 @@ Partial Class Reporter
 
         ' Liquid composition
 
-        If lst2.Count > 0 Then
+        If liquidComp.Count > 0 Then
             ' The cell number restarts at 2 for each row so values line up under the component
             ' headers.
             colCount = 2
@@ -183,8 +184,8 @@ Partial Class Reporter
             temptable.AppendChild(temprow)
             node = BuildRowDataElement(1, "Liquid composition", "HeaderCol")
             temprow.AppendChild(node)
-            For c = 0 To lst2.Count - 1
-                comp = lst2(c)
+            For c = 0 To liquidComp.Count - 1
+                comp = liquidComp(c)
                 If c >= StartCol And c < (StartCol + NCols) Then
                     node = BuildRowDataElement(colCount, comp, "")
                     temprow.AppendChild(node)
@@ -194,14 +195,14 @@ Partial Class Reporter
         End If
 
         ' Liquid 1 composition
-        If lst3.Count > 0 Then
+        If liquid1Comp.Count > 0 Then
             colCount = 2
             temprow = xDoc.CreateElement("Row")
             temptable.AppendChild(temprow)
             node = BuildRowDataElement(1, "Liquid 1 composition", "HeaderCol")
             temprow.AppendChild(node)
-            For c = 0 To lst3.Count - 1
-                comp = lst3(c)
+            For c = 0 To liquid1Comp.Count - 1
+                comp = liquid1Comp(c)
                 If c >= StartCol And c < (StartCol + NCols) Then
                     node = BuildRowDataElement(colCount, comp, "")
                     temprow.AppendChild(node)
@@ -211,14 +212,14 @@ Partial Class Reporter
         End If
 
         ' Liquid 2 composition
-        If lst4.Count > 0 Then
+        If liquid2Comp.Count > 0 Then
             colCount = 2
             temprow = xDoc.CreateElement("Row")
             temptable.AppendChild(temprow)
             node = BuildRowDataElement(1, "Liquid 2 composition", "HeaderCol")
             temprow.AppendChild(node)
-            For c = 0 To lst4.Count - 1
-                comp = lst4(c)
+            For c = 0 To liquid2Comp.Count - 1
+                comp = liquid2Comp(c)
                 If c >= StartCol And c < (StartCol + NCols) Then
                     node = BuildRowDataElement(colCount, comp, "")
                     temprow.AppendChild(node)
@@ -228,14 +229,14 @@ Partial Class Reporter
         End If
 
         ' Liquid composition condenser 2
-        If lst5.Count > 0 Then
+        If c2LiquidComp.Count > 0 Then
             colCount = 2
             temprow = xDoc.CreateElement("Row")
             temptable.AppendChild(temprow)
             node = BuildRowDataElement(1, "Liquid composition condenser 2", "HeaderCol")
             temprow.AppendChild(node)
-            For c = 0 To lst5.Count - 1
-                comp = lst5(c)
+            For c = 0 To c2LiquidComp.Count - 1
+                comp = c2LiquidComp(c)
                 If c >= StartCol And c < (StartCol + NCols) Then
                     node = BuildRowDataElement(colCount, comp, "")
                     temprow.AppendChild(node)
@@ -245,14 +246,14 @@ Partial Class Reporter
         End If
 
         ' Liquid 1 composition condenser 2
-        If lst6.Count > 0 Then
+        If c2Liquid1Comp.Count > 0 Then
             colCount = 2
             temprow = xDoc.CreateElement("Row")
             temptable.AppendChild(temprow)
             node = BuildRowDataElement(1, "Liquid 1 composition condenser 2", "HeaderCol")
             temprow.AppendChild(node)
-            For c = 0 To lst6.Count - 1
-                comp = lst6(c)
+            For c = 0 To c2Liquid1Comp.Count - 1
+                comp = c2Liquid1Comp(c)
                 If c >= StartCol And c < (StartCol + NCols) Then
                     node = BuildRowDataElement(colCount, comp, "")
                     temprow.AppendChild(node)
@@ -262,14 +263,14 @@ Partial Class Reporter
         End If
 
         ' Liquid 2 composition condenser 2
-        If lst7.Count > 0 Then
+        If c2Liquid2Comp.Count > 0 Then
             colCount = 2
             temprow = xDoc.CreateElement("Row")
             temptable.AppendChild(temprow)
             node = BuildRowDataElement(1, "Liquid 2 composition condenser 2", "HeaderCol")
             temprow.AppendChild(node)
-            For c = 0 To lst7.Count - 1
-                comp = lst7(c)
+            For c = 0 To c2Liquid2Comp.Count - 1
+                comp = c2Liquid2Comp(c)
                 If c >= StartCol And c < (StartCol + NCols) Then
                     node = BuildRowDataElement(colCount, comp, "")
                     temprow.AppendChild(node)
@@ -279,14 +280,14 @@ Partial Class Reporter
         End If
 
         ' Vapor composition
-        If lst8.Count > 0 Then
+        If vaporComp.Count > 0 Then
             colCount = 2
             temprow = xDoc.CreateElement("Row")
             temptable.AppendChild(temprow)
             node = BuildRowDataElement(1, "Vapor composition", "HeaderCol")
             temprow.AppendChild(node)
-            For c = 0 To lst8.Count - 1
-                comp = lst8(c)
+            For c = 0 To vaporComp.Count - 1
+                comp = vaporComp(c)
                 If c >= StartCol And c < (StartCol + NCols) Then
                     node = BuildRowDataElement(colCount, comp, "")
                     temprow.AppendChild(node)
@@ -295,14 +296,14 @@ Partial Class Reporter
             Next
         End If
         ' Vapor composition condenser 2
-        If lst9.Count > 0 Then
+        If c2VaporComp.Count > 0 Then
             colCount = 2
             temprow = xDoc.CreateElement("Row")
             temptable.AppendChild(temprow)
             node = BuildRowDataElement(1, "Vapor composition condenser 2", "HeaderCol")
             temprow.AppendChild(node)
-            For c = 0 To lst9.Count - 1
-                comp = lst9(c)
+            For c = 0 To c2VaporComp.Count - 1
+                comp = c2VaporComp(c)
                 If c >= StartCol And c < (StartCol + NCols) Then
                     node = BuildRowDataElement(colCount, comp, "")
                     temprow.AppendChild(node)

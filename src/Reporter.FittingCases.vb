@@ -7,18 +7,18 @@ Partial Friend Class Reporter
     ''' calls sets the order of the tabs in the report.
     ''' </summary>
     Private Sub BuildFittingCases(ByRef head As XmlNode)
-        Dim thereport As Object
+        Dim caseNames As Object
         Dim name As String
         Dim i As Integer
         Dim n As XmlNode
         Dim tab As XmlNode
-        thereport = ControlContext.FittingCasesSet.value
+        caseNames = ControlContext.FittingCasesSet.value
         ' The loop looks up each case's node by the same "Fitting Case" label passed here, so this
         ' call has to come before the loop.
         BuildNodes(head, "FittingCasesSet", "Fitting Case", "FittingCasesValid", False)
         ' The set is indexed from 1 to count. An empty set adds no tabs.
-        For i = 1 To thereport.count
-            name = thereport(i)
+        For i = 1 To caseNames.count
+            name = caseNames(i)
             n = FindNode(name, "Fitting Case", head)
             tab = BuildTab("Configure")
             n.AppendChild(tab)
@@ -40,15 +40,15 @@ Partial Friend Class Reporter
     ''' parameters.
     ''' </summary>
     Private Sub PopulateConfigureTab(ByRef tab As XmlNode, ByVal FittingCaseName As String)
-        Dim thereport As Object = ControlContext.FittingCases(FittingCaseName)
-        Dim xExperimentsSet As Object = thereport.ExperimentsSet.value
-        Dim xSelectedVarsSet As Object = thereport.SelectedVarsSet.value
+        Dim fittingCase As Object = ControlContext.FittingCases(FittingCaseName)
+        Dim xExperimentsSet As Object = fittingCase.ExperimentsSet.value
+        Dim xSelectedVarsSet As Object = fittingCase.SelectedVarsSet.value
         Dim value As Object
-        value = thereport.ReactionModel
+        value = fittingCase.ReactionModel
         Dim n As XmlNode
         n = BuildDataElement("Reaction model to be fitted", value, False)
         tab.AppendChild(n)
-        value = thereport.FittingOption
+        value = fittingCase.FittingOption
         n = BuildDataElement("Fitting option", value, False)
         tab.AppendChild(n)
         Dim s As String
@@ -86,12 +86,12 @@ Partial Friend Class Reporter
             n2.AppendChild(n3)
             n = BuildRowDataElement(1, x, "Experiment")
             n3.AppendChild(n)
-            n = BuildRowDataElement(2, thereport.ExperimentSpec(x).value, "Specification")
+            n = BuildRowDataElement(2, fittingCase.ExperimentSpec(x).value, "Specification")
             n3.AppendChild(n)
-            n = BuildRowDataElement(3, thereport.ExperimentWeight(x).value, "Weight")
+            n = BuildRowDataElement(3, fittingCase.ExperimentWeight(x).value, "Weight")
             n3.AppendChild(n)
             ' The flag's value is tested as a Boolean and shown as text.
-            If thereport.ExperimentActive(x).value Then
+            If fittingCase.ExperimentActive(x).value Then
                 active = "Active"
             Else
                 active = "Inactive"
@@ -122,7 +122,7 @@ Partial Friend Class Reporter
         Dim x2 As Object
         ' Each selected name is used as a key into AvailableVars, so it must exist there.
         For Each x In xSelectedVarsSet
-            x2 = thereport.AvailableVars(x)
+            x2 = fittingCase.AvailableVars(x)
             n3 = xDoc.CreateElement("Row")
             n2.AppendChild(n3)
             n = BuildRowDataElement(1, x, "Parameter")
@@ -150,9 +150,9 @@ Partial Friend Class Reporter
     ''' between estimated parameters.
     ''' </summary>
     Private Sub PopulateEstimatedParametersTab(ByRef tab As XmlNode, ByVal FittingCaseName As String)
-        Dim thereport As Object = ControlContext.FittingCases(FittingCaseName)
-        Dim xSelectedVarsSet As Object = thereport.SelectedVarsSet.value
-        Dim xEstimatedVarsSet As Object = thereport.EstimatedVarsSet.value
+        Dim fittingCase As Object = ControlContext.FittingCases(FittingCaseName)
+        Dim xSelectedVarsSet As Object = fittingCase.SelectedVarsSet.value
+        Dim xEstimatedVarsSet As Object = fittingCase.EstimatedVarsSet.value
         Dim n As XmlNode
         Dim n1 As XmlNode
         Dim n2 As XmlNode
@@ -177,7 +177,7 @@ Partial Friend Class Reporter
         ' Rows come from the estimated set, not the selected set, so the two tables can list
         ' different parameters.
         For Each x In xEstimatedVarsSet
-            x2 = thereport.AvailableVars(x)
+            x2 = fittingCase.AvailableVars(x)
             n2 = xDoc.CreateElement("Row")
             n1.AppendChild(n2)
             n = BuildRowDataElement(1, x, "Parameter")
@@ -210,9 +210,9 @@ Partial Friend Class Reporter
         ' With n estimated parameters this gives n*(n-1) rows; for example, 3 parameters give 6
         ' rows. With fewer than two parameters only the header is written.
         For Each x In xEstimatedVarsSet
-            x2 = thereport.AvailableVars(x)
+            x2 = fittingCase.AvailableVars(x)
             For Each x3 In xEstimatedVarsSet
-                x4 = thereport.AvailableVars(x3)
+                x4 = fittingCase.AvailableVars(x3)
                 If x <> x3 Then
                     n2 = xDoc.CreateElement("Row")
                     n1.AppendChild(n2)
@@ -221,7 +221,7 @@ Partial Friend Class Reporter
                     n = BuildRowDataElement(2, x3, "Parameter 2")
                     n2.AppendChild(n)
                     ' The value must convert to Double, because it is stored in r.
-                    r = thereport.Correlation(x, x3).value
+                    r = fittingCase.Correlation(x, x3).value
                     n = BuildRowDataElement(3, FormatValue(r), "Correlation")
                     n2.AppendChild(n)
                 End If

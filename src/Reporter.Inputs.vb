@@ -390,8 +390,8 @@ Partial Friend Class Reporter
         Dim overhead As XmlNode
         Dim tab As XmlNode
         Dim el As XmlNode
-        Dim BSPUIel As Object = ControlContext.Condenser
-        Dim ItemProperty As Object = BSPUIel.CondenserType
+        Dim condenser As Object = ControlContext.Condenser
+        Dim ItemProperty As Object = condenser.CondenserType
         Dim condType As String = ItemProperty.value.ToString
 
         overhead = BuildInputForm("Overhead", "")
@@ -404,51 +404,51 @@ Partial Friend Class Reporter
         Select Case condType
             Case "Total"
             Case "Partial"
-                ItemProperty = BSPUIel.PartialSpec
+                ItemProperty = condenser.PartialSpec
                 el = BuildDataElement("Partial condenser specification", ItemProperty, False)
                 tab.AppendChild(el)
                 Select Case ItemProperty.value.ToString
                     Case "Temperature"
-                        ItemProperty = BSPUIel.T
+                        ItemProperty = condenser.T
                         el = BuildDataElement("Temperature", ItemProperty, True)
                         tab.AppendChild(el)
                     Case "Vapor fraction"
-                        ItemProperty = BSPUIel.Vfr
+                        ItemProperty = condenser.Vfr
                         el = BuildDataElement("Vapor fraction", ItemProperty, False)
                         tab.AppendChild(el)
                     Case "Coolant temperature"
-                        ItemProperty = BSPUIel.UCond
+                        ItemProperty = condenser.UCond
                         el = BuildDataElement("Condensing coefficient", ItemProperty, True)
                         tab.AppendChild(el)
-                        ItemProperty = BSPUIel.USub
+                        ItemProperty = condenser.USub
                         el = BuildDataElement("Subcooling coefficient", ItemProperty, True)
                         tab.AppendChild(el)
-                        ItemProperty = BSPUIel.A
+                        ItemProperty = condenser.A
                         el = BuildDataElement("Area", ItemProperty, True)
                         tab.AppendChild(el)
-                        ItemProperty = BSPUIel.TCoolIn
+                        ItemProperty = condenser.TCoolIn
                         el = BuildDataElement("Coolant inlet temperature", ItemProperty, True)
                         tab.AppendChild(el)
-                        ItemProperty = BSPUIel.FCool
+                        ItemProperty = condenser.FCool
                         el = BuildDataElement("Coolant mass flow", ItemProperty, True)
                         tab.AppendChild(el)
-                        ItemProperty = BSPUIel.CpCool
+                        ItemProperty = condenser.CpCool
                         el = BuildDataElement("Coolant heat capacity", ItemProperty, True)
                         tab.AppendChild(el)
                 End Select
         End Select
 
-        ItemProperty = BSPUIel.SubCSpec
+        ItemProperty = condenser.SubCSpec
         If ItemProperty.value <> "None" Then
             el = BuildDataElement("Subcooled specification", ItemProperty, False)
             tab.AppendChild(el)
             Select Case ItemProperty.value.ToString
                 Case "Temperature"
-                    ItemProperty = BSPUIel.T
+                    ItemProperty = condenser.T
                     el = BuildDataElement("Temperature", ItemProperty, True)
                     tab.AppendChild(el)
                 Case "Degree of subcooling"
-                    ItemProperty = BSPUIel.SubCooling
+                    ItemProperty = condenser.SubCooling
                     el = BuildDataElement("Degree of subcooling", ItemProperty, True)
                     tab.AppendChild(el)
             End Select

@@ -8,7 +8,7 @@ Partial Friend Class Reporter
   ''' </summary>
   Private Sub PopulateCondenser2Tab(ByRef tab As XmlNode)
     Dim el As XmlNode
-    Dim BSPUIel As Object = ControlContext.Condenser2(1)
+    Dim condenser As Object = ControlContext.Condenser2(1)
     Dim ItemProperty As Object = ControlContext.Condenser2(1).condensertype
     el = BuildDataElement("Second Condenser type", ItemProperty, False)
     tab.AppendChild(el)
@@ -16,55 +16,55 @@ Partial Friend Class Reporter
     Select Case ItemProperty.value.ToString
       Case "Total"
       Case "Partial"
-        ItemProperty = BSPUIel.PartialSpec
+        ItemProperty = condenser.PartialSpec
         el = BuildDataElement("Partial 2nd condenser specification", ItemProperty, False)
         tab.AppendChild(el)
         Select Case ItemProperty.value.ToString
           Case "Temperature"
-            ItemProperty = BSPUIel.T
+            ItemProperty = condenser.T
             el = BuildDataElement("Temperature", ItemProperty, True)
             tab.AppendChild(el)
           Case "Vapor fraction"
-            ItemProperty = BSPUIel.Vfr
+            ItemProperty = condenser.Vfr
             el = BuildDataElement("Vapor fraction", ItemProperty, False)
             tab.AppendChild(el)
           ' This specification writes the coolant and heat-transfer inputs instead of a
           ' temperature value.
           Case "Coolant temperature"
-            ItemProperty = BSPUIel.UCond
+            ItemProperty = condenser.UCond
             el = BuildDataElement("Condensing coefficient", ItemProperty, True)
             tab.AppendChild(el)
-            ItemProperty = BSPUIel.USub
+            ItemProperty = condenser.USub
             el = BuildDataElement("Subcooling coefficient", ItemProperty, True)
             tab.AppendChild(el)
-            ItemProperty = BSPUIel.A
+            ItemProperty = condenser.A
             el = BuildDataElement("Area", ItemProperty, True)
             tab.AppendChild(el)
-            ItemProperty = BSPUIel.TCoolIn
+            ItemProperty = condenser.TCoolIn
             el = BuildDataElement("Coolant inlet temperature", ItemProperty, True)
             tab.AppendChild(el)
-            ItemProperty = BSPUIel.FCool
+            ItemProperty = condenser.FCool
             el = BuildDataElement("Coolant mass flow", ItemProperty, True)
             tab.AppendChild(el)
-            ItemProperty = BSPUIel.CpCool
+            ItemProperty = condenser.CpCool
             el = BuildDataElement("Coolant heat capacity", ItemProperty, True)
             tab.AppendChild(el)
         End Select
     End Select
 
     ' The subcooling rows are written for every condenser type, after the type-specific rows.
-    ItemProperty = BSPUIel.SubCSpec
+    ItemProperty = condenser.SubCSpec
     ' "None" skips the whole subcooling section, including its specification row.
     If ItemProperty.value <> "None" Then
       el = BuildDataElement("Subcooled specification", ItemProperty, False)
       tab.AppendChild(el)
       Select Case ItemProperty.value.ToString
         Case "Temperature"
-          ItemProperty = BSPUIel.T
+          ItemProperty = condenser.T
           el = BuildDataElement("Temperature", ItemProperty, True)
           tab.AppendChild(el)
         Case "Degree of subcooling"
-          ItemProperty = BSPUIel.SubCooling
+          ItemProperty = condenser.SubCooling
           el = BuildDataElement("Degree of subcooling", ItemProperty, True)
           tab.AppendChild(el)
       End Select

@@ -12,15 +12,13 @@ Partial Friend Class Reporter
 	''' </summary>
 	Private Sub PopulatePotResultsMainTab(ByRef tab As Xml.XmlNode)
 		
-		Dim vapfraction As String
+		Dim phases As String
 		Dim d As Object = ControlContext.Pot
 		Dim r As Object
 
 		Dim obj As XmlNode
 		
-		' Despite its name, this holds the valid-phases setting text, not a numeric vapor
-		' fraction.
-		vapfraction = CStr(ControlContext.validphases.value)
+		phases = CStr(ControlContext.validphases.value)
 		
 		'----- populate duty
 		r = d.QNet
@@ -38,7 +36,7 @@ Partial Friend Class Reporter
 		tab.AppendChild(obj)
 		
 		'------ populate vapor fraction
-		If vapfraction <> "Liquid-Only" And vapfraction <> "Vapor-Only" And vapfraction <> "Solid-Liquid" Then
+		If phases <> "Liquid-Only" And phases <> "Vapor-Only" And phases <> "Solid-Liquid" Then
 			r = d.vf
 			obj = BuildDataElement("Vapor fraction", r, True)
 			tab.AppendChild(obj)
@@ -67,15 +65,15 @@ Partial Friend Class Reporter
 		Dim k As Integer
 		Dim colname As String
 		
-		Dim tottakens As New ArrayList
+		Dim columnNames As New ArrayList
 		Dim validphases As New ArrayList
-		Dim parambs As New ArrayList
-		Dim contents As New ArrayList
+		Dim totalRow As New ArrayList
+		Dim holdupRows As New ArrayList
 		Dim components As ArrayList
-		Dim cpphases As New ArrayList
+		Dim compositionRows As New ArrayList
 		Dim suffixext As String
-		Dim suffixes As New ArrayList
-		Dim suffixss, fullnamess As String
+		Dim paths As New ArrayList
+		Dim path, compPath As String
 		Dim basis As String = CStr(ControlContext.ResultsBasis.value)
 		
 		' Any basis other than "Mole" is treated as mass.
@@ -87,59 +85,59 @@ Partial Friend Class Reporter
 
 		'------ first do the holdups table
 		
-		suffixes.Add("Pot." & suffixext)
-		tottakens.Add("Total")
+		paths.Add("Pot." & suffixext)
+		columnNames.Add("Total")
 		
-		suffixes.Add("Pot." & suffixext & "l")
-		tottakens.Add("Pot Liquid")
+		paths.Add("Pot." & suffixext & "l")
+		columnNames.Add("Pot Liquid")
 		' Vapor-Only still gets a vapor column, because only Liquid-Only and Solid-Liquid are
 		' excluded here.
-		If vapfraction <> "Liquid-Only" And vapfraction <> "Solid-Liquid" Then
-			suffixes.Add("Pot." & suffixext & "v")
-			tottakens.Add("Pot Vapor")
+		If phases <> "Liquid-Only" And phases <> "Solid-Liquid" Then
+			paths.Add("Pot." & suffixext & "v")
+			columnNames.Add("Pot Vapor")
 		End If
 		
 		' Units come only from the first path, so all phase columns share one units cell. With
 		' vapor present, the row is "Total", units and three values: five cells, matching the
 		' header's two fixed cells plus three phase names.
 		k = 1
-		parambs.Add("Total")
-		For Each suffixss In suffixes
-			r = ControlContext.resolve(suffixss)
+		totalRow.Add("Total")
+		For Each path In paths
+			r = ControlContext.resolve(path)
 			If k = 1 Then
-				parambs.Add(r.units("CurrentUnits"))
+				totalRow.Add(r.units("CurrentUnits"))
 			End If
-			parambs.Add(FormatValue(r.value("CurrentUnits")))
+			totalRow.Add(FormatValue(r.value("CurrentUnits")))
 			k = k + 1
-		Next suffixss
-		' The list is emptied so it can be reused for the component paths. tottakens keeps the
+		Next path
+		' The list is emptied so it can be reused for the component paths. columnNames keeps the
 		' phase column names, which also serve the component rows.
-		suffixes.Clear()
+		paths.Clear()
 		
 		'------ populate concentrations
 		
-		suffixes.Add("Pot." & suffixext & "c")
-		suffixes.Add("Pot." & suffixext & "lc")
-		If vapfraction <> "Liquid-Only" And vapfraction <> "Solid-Liquid" Then
-			suffixes.Add("Pot." & suffixext & "vc")
+		paths.Add("Pot." & suffixext & "c")
+		paths.Add("Pot." & suffixext & "lc")
+		If phases <> "Liquid-Only" And phases <> "Solid-Liquid" Then
+			paths.Add("Pot." & suffixext & "vc")
 		End If
 		
 		For Each compname In names
 			components = New ArrayList
-			contents.Add(components)
+			holdupRows.Add(components)
 			components.Add(compname)
 			k = 1
-			For Each suffixss In suffixes
+			For Each path In paths
 				' Builds an indexed path such as Pot.Mc("<component>"), with the component name in
 				' literal double quotes.
-				fullnamess = suffixss & "(""" & compname & """)"
-				r = ControlContext.resolve(fullnamess)
+				compPath = path & "(""" & compname & """)"
+				r = ControlContext.resolve(compPath)
 				If k = 1 Then
 					components.Add(r.units("CurrentUnits"))
 				End If
 				components.Add(FormatValue(r.value("CurrentUnits")))
 				k = k + 1
-			Next suffixss
+			Next path
 		Next compname
 		
 		'------ populate compositions
@@ -151,40 +149,40 @@ Partial Friend Class Reporter
 			suffixext = "m"
 		End If
 		
-		suffixes.Clear()
+		paths.Clear()
 		
-		suffixes.Add("Pot.z" & suffixext)
-		suffixes.Add("Pot.x" & suffixext)
-		If vapfraction <> "Liquid-Only" And vapfraction <> "Solid-Liquid" Then
-			suffixes.Add("Pot.y" & suffixext)
+		paths.Add("Pot.z" & suffixext)
+		paths.Add("Pot.x" & suffixext)
+		If phases <> "Liquid-Only" And phases <> "Solid-Liquid" Then
+			paths.Add("Pot.y" & suffixext)
 		End If
 		
 		For Each compname In names
 			components = New ArrayList
-			cpphases.Add(components)
+			compositionRows.Add(components)
 			components.Add(compname)
 			k = 1
-			For Each suffixss In suffixes
-				fullnamess = suffixss & "(""" & compname & """)"
-				r = ControlContext.resolve(fullnamess)
+			For Each path In paths
+				compPath = path & "(""" & compname & """)"
+				r = ControlContext.resolve(compPath)
 				If k = 1 Then
 					components.Add(r.units("CurrentUnits"))
 				End If
 				components.Add(FormatValue(r.value("CurrentUnits")))
 				k = k + 1
-			Next suffixss
+			Next path
 		Next compname
 		
-		Dim tabb As XmlNode
+		Dim table As XmlNode
 		
 		'------ put up the table
 		
-		tabb = BuildTable("Column")
-		tab.AppendChild(tabb)
+		table = BuildTable("Column")
+		tab.AppendChild(table)
 
 		'------ populate the header
 		rowele = BuildTableHeaderRow()
-		tabb.AppendChild(rowele)
+		table.AppendChild(rowele)
 		
 		obj = BuildRowDataElement(1, "", "HeaderCol")
 		rowele.AppendChild(obj)
@@ -193,7 +191,7 @@ Partial Friend Class Reporter
 		
 		' Phase columns start at 3, after the label and units columns.
 		k = 3
-		For Each colname In tottakens
+		For Each colname In columnNames
 			obj = BuildRowDataElement(k, colname, "")
 			rowele.AppendChild(obj)
 			k = k + 1
@@ -201,9 +199,9 @@ Partial Friend Class Reporter
 
 		'------ populate total row
 		rowele = xDoc.CreateElement("Row")
-		tabb.AppendChild(rowele)
+		table.AppendChild(rowele)
 		k = 1
-		For Each str In parambs
+		For Each str In totalRow
 			obj = BuildRowDataElement(k, str, "")
 			rowele.AppendChild(obj)
 			k = k + 1
@@ -211,7 +209,7 @@ Partial Friend Class Reporter
 		
 		'------ add a header
 		rowele = xDoc.CreateElement("Row")
-		tabb.AppendChild(rowele)
+		table.AppendChild(rowele)
 		obj = BuildRowDataElement(1, "Holdups", "")
 		rowele.AppendChild(obj)
 		obj = BuildRowDataElement(2, "", "")
@@ -219,16 +217,16 @@ Partial Friend Class Reporter
 		k = 3
 		' Section header rows are padded with one blank cell per phase column so every row has the
 		' same cell count.
-		For Each str In tottakens
+		For Each str In columnNames
 			obj = BuildRowDataElement(k, "", "")
 			rowele.AppendChild(obj)
 			k = k + 1
 		Next str
 		
 		'------ populate holdups
-		For Each components In contents
+		For Each components In holdupRows
 			rowele = xDoc.CreateElement("Row")
-			tabb.AppendChild(rowele)
+			table.AppendChild(rowele)
 			k = 1
 			For Each str In components
 				obj = BuildRowDataElement(k, str, "")
@@ -239,22 +237,22 @@ Partial Friend Class Reporter
 		
 		'----- add a composition header
 		rowele = xDoc.CreateElement("Row")
-		tabb.AppendChild(rowele)
+		table.AppendChild(rowele)
 		obj = BuildRowDataElement(1, "Composition", "")
 		rowele.AppendChild(obj)
 		obj = BuildRowDataElement(2, "", "")
 		rowele.AppendChild(obj)
 		k = 3
-		For Each str In tottakens
+		For Each str In columnNames
 			obj = BuildRowDataElement(k, "", "")
 			rowele.AppendChild(obj)
 			k = k + 1
 		Next str
 		
 		'------ populate compositions
-		For Each components In cpphases
+		For Each components In compositionRows
 			rowele = xDoc.CreateElement("Row")
-			tabb.AppendChild(rowele)
+			table.AppendChild(rowele)
 			k = 1
 			For Each str In components
 				obj = BuildRowDataElement(k, str, "")
@@ -264,7 +262,7 @@ Partial Friend Class Reporter
 		Next components
 		
 		' Widths are set only after every row has been appended.
-		SetWidth(tabb)
+		SetWidth(table)
 
 	End Sub
 	
@@ -272,21 +270,21 @@ Partial Friend Class Reporter
 	''' Fills the holdup tab. The second-liquid rows appear only for phase settings containing
 	''' Liquid-Liquid or Liquid-FreeWater.
 	''' </summary>
-	Private Sub PopulateHoldupTab(ByRef tab_Renamed As Xml.XmlNode)
-		Dim vapfraction As String
+	Private Sub PopulateHoldupTab(ByRef tab As Xml.XmlNode)
+		Dim phases As String
         Dim results As Object
         Dim obj As XmlNode
         Dim pot As Object
 		
 		pot = ControlContext.Pot
 
-		vapfraction = CStr(ControlContext.ValidPhases.value)
+		phases = CStr(ControlContext.ValidPhases.value)
 
 		'----- populate liquid level
 		results = pot.Level
 		obj = BuildDataElement("Liquid level", results, True)
-		tab_Renamed.AppendChild(obj)
-		If vapfraction.Contains("Liquid-Liquid") Or vapfraction.Contains("Liquid-FreeWater") Then
+		tab.AppendChild(obj)
+		If phases.Contains("Liquid-Liquid") Or phases.Contains("Liquid-FreeWater") Then
 			results = pot.Level_L2
 			' A second liquid level at or below 1e-5 is reported as a plain zero instead of the
 			' resolved value.
@@ -295,38 +293,38 @@ Partial Friend Class Reporter
 			Else
 				obj = BuildDataElement("Liquid level 2", results, True)
 			End If
-			tab_Renamed.AppendChild(obj)
+			tab.AppendChild(obj)
 		End If
 
         '------------------ Populating Table --------------------------------
         results = pot.M
 		obj = BuildDataElement("Total molar holdup", results, True)
-		tab_Renamed.AppendChild(obj)
+		tab.AppendChild(obj)
 
 		results = pot.Mm
 		obj = BuildDataElement("Total mass holdup", results, True)
-		tab_Renamed.AppendChild(obj)
+		tab.AppendChild(obj)
 
 		results = pot.Vl
 		obj = BuildDataElement("Liquid volume", results, True)
-		tab_Renamed.AppendChild(obj)
+		tab.AppendChild(obj)
 		
 		'----------- populate the split factor for the first heavy liquid phase
-        If vapfraction.Contains("Liquid-Liquid") Or vapfraction.Contains("Liquid-FreeWater") Then
+        If phases.Contains("Liquid-Liquid") Or phases.Contains("Liquid-FreeWater") Then
 			results = pot.beta
 			obj = BuildDataElement("Liquid split fraction", results, False)
-			tab_Renamed.AppendChild(obj)
+			tab.AppendChild(obj)
 		End If
 
 		'----- populate vapor flows if necessary
 		If ControlContext.Configuration.value <> "Pot" Then
             results = pot.Fv_out
 			obj = BuildDataElement("Molar boilup rate", results, True)
-			tab_Renamed.AppendChild(obj)
+			tab.AppendChild(obj)
 
             results = pot.Fmv_out
 			obj = BuildDataElement("Mass boilup rate", results, True)
-			tab_Renamed.AppendChild(obj)
+			tab.AppendChild(obj)
 
 		End If
 		
@@ -336,7 +334,7 @@ Partial Friend Class Reporter
     ''' Fills the heating tab with common heat-transfer results, then contact areas for the chosen
     ''' heating method.
     ''' </summary>
-    Private Sub PopulateHeatingTab(ByRef tab_Renamed As XmlNode)
+    Private Sub PopulateHeatingTab(ByRef tab As XmlNode)
         Dim obj As XmlNode
         Dim pot As Object = ControlContext.Pot
         Dim results As Object
@@ -344,47 +342,47 @@ Partial Friend Class Reporter
         '------ populate temperature
         results = pot.T
         obj = BuildDataElement("Temperature", results, True)
-        tab_Renamed.AppendChild(obj)
+        tab.AppendChild(obj)
 
         '------ populate heating duty
         results = pot.Q
         obj = BuildDataElement("Heating duty", results, True)
-        tab_Renamed.AppendChild(obj)
+        tab.AppendChild(obj)
 
         '----- populate duty for heat transfer with environment
         results = pot.QEnv
         obj = BuildDataElement("Duty for heat transfer with environment", results, True)
-        tab_Renamed.AppendChild(obj)
+        tab.AppendChild(obj)
 
         '------ populate Medium temperature
         results = pot.TMed
         obj = BuildDataElement("Heating medium temperature", results, True)
-        tab_Renamed.AppendChild(obj)
+        tab.AppendChild(obj)
 
         '------ populate heat transfer area
         results = pot.A
         obj = BuildDataElement("Heat transfer area", results, True)
-        tab_Renamed.AppendChild(obj)
+        tab.AppendChild(obj)
 
         '----- populate significant results according to the Heating method
         Select Case ControlContext.Pot.HeatingMethod.value.ToString
             Case "Jacket"
                 results = pot.AJacketAct
                 obj = BuildDataElement("Jacket liquid contact area", results, True)
-                tab_Renamed.AppendChild(obj)
+                tab.AppendChild(obj)
 
             Case "Coils"
                 results = pot.ACoilAct
                 obj = BuildDataElement("Coil liquid contact area", results, True)
-                tab_Renamed.AppendChild(obj)
+                tab.AppendChild(obj)
 
             Case "Jacket & Coils"
                 results = pot.AJacketAct
                 obj = BuildDataElement("Jacket liquid contact area", results, True)
-                tab_Renamed.AppendChild(obj)
+                tab.AppendChild(obj)
                 results = pot.ACoilAct
                 obj = BuildDataElement("Coil liquid contact area", results, True)
-                tab_Renamed.AppendChild(obj)
+                tab.AppendChild(obj)
         End Select
     End Sub
 End Class

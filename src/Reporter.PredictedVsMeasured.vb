@@ -14,8 +14,8 @@ Partial Friend Class Reporter
         Dim headerRow As XmlNode
         Dim dataRow As XmlNode
 
-        Dim fittingCases = ControlContext.FittingCases(FittingCaseName)
-        Dim experimentsID = fittingCases.ActiveExperimentsSet.value
+        Dim fittingCase = ControlContext.FittingCases(FittingCaseName)
+        Dim experimentsID = fittingCase.ActiveExperimentsSet.value
         Dim pot = ControlContext.Pot
 
         For Each experimentID As String In experimentsID
@@ -82,33 +82,33 @@ Partial Friend Class Reporter
 
                 ' Units are read from entry 1, so that entry must exist. Every time and value
                 ' below is converted into these units, which keeps the units row accurate.
-                Dim ovComSpecTime As String = experiment.Times(1).Units
-                columnElement = BuildRowDataElement(1, ovComSpecTime, "Time")
+                Dim timeUnits As String = experiment.Times(1).Units
+                columnElement = BuildRowDataElement(1, timeUnits, "Time")
                 dataRow.AppendChild(columnElement)
 
-                Dim ovComSpec As String
+                Dim measureUnits As String
                 Select Case measureValue
                     Case "Duty"
-                        ovComSpec = measure.DutyValues(1).Units
+                        measureUnits = measure.DutyValues(1).Units
                     Case "Temperature"
-                        ovComSpec = measure.TemperatureValues(1).Units
+                        measureUnits = measure.TemperatureValues(1).Units
                     Case "Pressure"
-                        ovComSpec = measure.PressureValues(1).Units
+                        measureUnits = measure.PressureValues(1).Units
                     Case "Molar holdup"
-                        ovComSpec = measure.MolarHoldupValues(1).Units
+                        measureUnits = measure.MolarHoldupValues(1).Units
                     Case "Mass holdup"
-                        ovComSpec = measure.MassHoldupValues(1).Units
+                        measureUnits = measure.MassHoldupValues(1).Units
                     Case "Molar concentration"
-                        ovComSpec = measure.MolarConcValues(1).Units
+                        measureUnits = measure.MolarConcValues(1).Units
                     Case "Mass concentration"
-                        ovComSpec = measure.MassConcValues(1).Units
+                        measureUnits = measure.MassConcValues(1).Units
                     Case Else
-                        ovComSpec = ""
+                        measureUnits = ""
                 End Select
 
-                columnElement = BuildRowDataElement(2, ovComSpec, "Measured")
+                columnElement = BuildRowDataElement(2, measureUnits, "Measured")
                 dataRow.AppendChild(columnElement)
-                columnElement = BuildRowDataElement(3, ovComSpec, "Predicted")
+                columnElement = BuildRowDataElement(3, measureUnits, "Predicted")
                 dataRow.AppendChild(columnElement)
                 ' Percent error and standardized residual have no units, so these cells are empty.
                 ' The absolute residual shares the measured units.
@@ -116,7 +116,7 @@ Partial Friend Class Reporter
                 dataRow.AppendChild(columnElement)
                 columnElement = BuildRowDataElement(5, "", "Std. residual")
                 dataRow.AppendChild(columnElement)
-                columnElement = BuildRowDataElement(6, ovComSpec, "Abs. residual")
+                columnElement = BuildRowDataElement(6, measureUnits, "Abs. residual")
                 dataRow.AppendChild(columnElement)
 
                 ' Rows follow the experiment's time points. A point is written only if one of this
@@ -132,14 +132,14 @@ Partial Friend Class Reporter
                     Dim curvePredict As Double
                     Dim curveAbsRes As Double
 
-                    Dim timeVal As Double = experiment.Times(curveID).value(ovComSpecTime)
+                    Dim timeVal As Double = experiment.Times(curveID).value(timeUnits)
 
                     ' nTime is declared outside this loop so that, after Exit For, it still holds
                     ' the matched index. The percent error and standardized residual lookups below
                     ' depend on that.
                     For Each nTime In nTimes
 
-                        Dim measuredVal As Double = measure.Times(nTime).Value(ovComSpecTime)
+                        Dim measuredVal As Double = measure.Times(nTime).Value(timeUnits)
                         ' The tolerance is absolute, in the units of entry 1. For example,
                         ' 10.00005 matches 10.0, but 10.0002 does not.
                         If Math.Abs(timeVal - measuredVal) < 0.0001 Then
@@ -147,45 +147,45 @@ Partial Friend Class Reporter
                             Select Case measureValue
                                 Case "Duty"
 
-                                    curveMeasured = measure.DutyValues(nTime).value(ovComSpec)
-                                    curvePredict = measure.DutyValuesCalc(nTime).value(ovComSpec)
-                                    curveAbsRes = measure.AbsResidualsDuty(nTime).value(ovComSpec)
+                                    curveMeasured = measure.DutyValues(nTime).value(measureUnits)
+                                    curvePredict = measure.DutyValuesCalc(nTime).value(measureUnits)
+                                    curveAbsRes = measure.AbsResidualsDuty(nTime).value(measureUnits)
 
                                 Case "Temperature"
 
-                                    curveMeasured = measure.TemperatureValues(nTime).value(ovComSpec)
-                                    curvePredict = measure.TemperatureValuesCalc(nTime).value(ovComSpec)
-                                    curveAbsRes = measure.AbsResidualsTemperature(nTime).value(ovComSpec)
+                                    curveMeasured = measure.TemperatureValues(nTime).value(measureUnits)
+                                    curvePredict = measure.TemperatureValuesCalc(nTime).value(measureUnits)
+                                    curveAbsRes = measure.AbsResidualsTemperature(nTime).value(measureUnits)
 
                                 Case "Pressure"
 
-                                    curveMeasured = measure.PressureValues(nTime).value(ovComSpec)
-                                    curvePredict = measure.PressureValuesCalc(nTime).value(ovComSpec)
-                                    curveAbsRes = measure.AbsResidualsPressure(nTime).value(ovComSpec)
+                                    curveMeasured = measure.PressureValues(nTime).value(measureUnits)
+                                    curvePredict = measure.PressureValuesCalc(nTime).value(measureUnits)
+                                    curveAbsRes = measure.AbsResidualsPressure(nTime).value(measureUnits)
 
                                 Case "Molar holdup"
 
-                                    curveMeasured = measure.MolarHoldupValues(nTime).value(ovComSpec)
-                                    curvePredict = measure.MolarHoldupValuesCalc(nTime).value(ovComSpec)
-                                    curveAbsRes = measure.AbsResidualsMolarHoldup(nTime).value(ovComSpec)
+                                    curveMeasured = measure.MolarHoldupValues(nTime).value(measureUnits)
+                                    curvePredict = measure.MolarHoldupValuesCalc(nTime).value(measureUnits)
+                                    curveAbsRes = measure.AbsResidualsMolarHoldup(nTime).value(measureUnits)
 
                                 Case "Mass holdup"
 
-                                    curveMeasured = measure.MassHoldupValues(nTime).value(ovComSpec)
-                                    curvePredict = measure.MassHoldupValuesCalc(nTime).value(ovComSpec)
-                                    curveAbsRes = measure.AbsResidualsMassHoldup(nTime).value(ovComSpec)
+                                    curveMeasured = measure.MassHoldupValues(nTime).value(measureUnits)
+                                    curvePredict = measure.MassHoldupValuesCalc(nTime).value(measureUnits)
+                                    curveAbsRes = measure.AbsResidualsMassHoldup(nTime).value(measureUnits)
 
                                 Case "Molar concentration"
 
-                                    curveMeasured = measure.MolarConcValues(nTime).value(ovComSpec)
-                                    curvePredict = measure.MolarConcValuesCalc(nTime).value(ovComSpec)
-                                    curveAbsRes = measure.AbsResidualsMolarConc(nTime).value(ovComSpec)
+                                    curveMeasured = measure.MolarConcValues(nTime).value(measureUnits)
+                                    curvePredict = measure.MolarConcValuesCalc(nTime).value(measureUnits)
+                                    curveAbsRes = measure.AbsResidualsMolarConc(nTime).value(measureUnits)
 
                                 Case "Mass concentration"
 
-                                    curveMeasured = measure.MassConcValues(nTime).value(ovComSpec)
-                                    curvePredict = measure.MassConcValuesCalc(nTime).value(ovComSpec)
-                                    curveAbsRes = measure.AbsResidualsMassConc(nTime).value(ovComSpec)
+                                    curveMeasured = measure.MassConcValues(nTime).value(measureUnits)
+                                    curvePredict = measure.MassConcValuesCalc(nTime).value(measureUnits)
+                                    curveAbsRes = measure.AbsResidualsMassConc(nTime).value(measureUnits)
 
                                 Case Else
                                     ' A kind with no values of its own writes no row.

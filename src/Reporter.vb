@@ -152,12 +152,12 @@ Partial Friend Class Reporter
        End Get
        Set(ByVal Value As String)
            sReportPath = Value
-           Dim Nullobject
+           Dim activeDocument
            ' This needs ACMObject to be set, because the active document is read even when the
            ' given path is valid.
-           Nullobject = ACMObject.ActiveDocument
+           activeDocument = ACMObject.ActiveDocument
            ' An empty or missing folder falls back to the folder of the active document.
-           If sReportPath = "" Or System.IO.Directory.Exists(sReportPath) = False Then sReportPath = Nullobject.Path   '' Establish value of current working folder
+           If sReportPath = "" Or System.IO.Directory.Exists(sReportPath) = False Then sReportPath = activeDocument.Path   '' Establish value of current working folder
        End Set
    End Property
 
@@ -248,15 +248,15 @@ Partial Friend Class Reporter
    End Sub
 
    Private Sub InitialiseSettings()
-       Dim Nullobject
+       Dim activeDocument
        Dim wkFolder As String
-       Nullobject = Nothing
+       activeDocument = Nothing
        wkFolder = CStr(ControlContext.Application.WorkingFolder)
        If ControlContext.Application.AppName <> "Aspen Plus" And ACMObject IsNot Nothing Then
-           Nullobject = ACMObject.ActiveDocument
+           activeDocument = ACMObject.ActiveDocument
 
            ' For example, a document named Column.acmf gives Column.xml in the temp folder.
-           sXMLfile = IO.Path.Combine(IO.Path.GetTempPath, CStr(Nullobject.Name))
+           sXMLfile = IO.Path.Combine(IO.Path.GetTempPath, CStr(activeDocument.Name))
            sXMLfile = IO.Path.ChangeExtension(sXMLfile, "xml")
        Else
            sXMLfile = CStr(wkFolder)
@@ -276,9 +276,9 @@ Partial Friend Class Reporter
 
        '' If not running in Aspen Plus get the batch file directory for the pathname of the report's location
        If ControlContext.Application.AppName <> "Aspen Plus" And ACMObject IsNot Nothing Then
-           ' The condition is repeated from above, so Nullobject has already been set to the
+           ' The condition is repeated from above, so activeDocument has already been set to the
            ' active document here.
-           If sReportPath = "" Or System.IO.Directory.Exists(sReportPath) = False Then sReportPath = CStr(Nullobject.Path)   '' Establish value of current working folder
+           If sReportPath = "" Or System.IO.Directory.Exists(sReportPath) = False Then sReportPath = CStr(activeDocument.Path)   '' Establish value of current working folder
        End If
    End Sub
 
