@@ -109,9 +109,9 @@ Partial Class Reporter
                     End If
                 End If
             End If
-            ' The two vapour rows exclude each other. c2VaporComp (second condenser) is filled only when
-            ' that condenser is present and partial. vaporComp (first condenser) is filled only when
-            ' there is no second condenser.
+            ' The two vapour rows exclude each other. c2VaporComp (second condenser) is filled only
+            ' when that condenser is present and partial. vaporComp (first condenser) is filled only
+            ' when there is no second condenser.
             If C2 Then
                 If HasPartialCondenser Then
                     ' Vapor composition condenser 2

@@ -24,14 +24,14 @@ Partial Friend Class Reporter
         Dim InFlowList As New ArrayList
         Dim HoldupList As New ArrayList
 
-        Dim DataByCompList As New ArrayList
         Dim HoldupByComp As New ArrayList
+        Dim CompositionByComp As New ArrayList
 
         Dim strComp As String
         Dim i As Integer
         Dim strItem As String, value As String
 
-        Dim DataByCompForThisRecv As ArrayList
+        Dim DataForThisComp As ArrayList
 
         ' Receivers are numbered from 1, and their order sets the order of the value columns.
         For i = 1 To nrcv
@@ -65,9 +65,9 @@ Partial Friend Class Reporter
         For Each strComp In components
             ' Each inner list holds the component name, then the units from receiver 1, then one
             ' value per receiver in receiver order.
-            DataByCompForThisRecv = New ArrayList
-            DataByCompList.Add(DataByCompForThisRecv)
-            DataByCompForThisRecv.Add(strComp)
+            DataForThisComp = New ArrayList
+            HoldupByComp.Add(DataForThisComp)
+            DataForThisComp.Add(strComp)
 
             For i = 1 To nrcv
                 If basis = "Mole" Then
@@ -75,35 +75,33 @@ Partial Friend Class Reporter
                     ' DistRecv(2).Mc("A"), with the quotes doubled inside the literal.
                     strItem = "DistRecv(" & i.ToString & ").Mc(""" & strComp & """)"
                     obj = ControlContext.resolve(strItem)
-                    If i = 1 Then DataByCompForThisRecv.Add(obj.units("CurrentUnits"))
-                    DataByCompForThisRecv.Add(FormatValue(obj.value("CurrentUnits")))
+                    If i = 1 Then DataForThisComp.Add(obj.units("CurrentUnits"))
+                    DataForThisComp.Add(FormatValue(obj.value("CurrentUnits")))
                 Else
                     strItem = "DistRecv(" & i.ToString & ").Mmc(""" & strComp & """)"
                     obj = ControlContext.resolve(strItem)
-                    If i = 1 Then DataByCompForThisRecv.Add(obj.units("CurrentUnits"))
-                    DataByCompForThisRecv.Add(FormatValue(obj.value("CurrentUnits")))
+                    If i = 1 Then DataForThisComp.Add(obj.units("CurrentUnits"))
+                    DataForThisComp.Add(FormatValue(obj.value("CurrentUnits")))
                 End If
             Next
         Next
 
-        ' HoldupByComp holds composition values (Z or Zm) and fills the Composition section, while
-        ' DataByCompList holds the per-component holdup (Mc or Mmc).
         For Each strComp In components
-            DataByCompForThisRecv = New ArrayList
-            HoldupByComp.Add(DataByCompForThisRecv)
-            DataByCompForThisRecv.Add(strComp)
+            DataForThisComp = New ArrayList
+            CompositionByComp.Add(DataForThisComp)
+            DataForThisComp.Add(strComp)
 
             For i = 1 To nrcv
                 If basis = "Mole" Then
                     strItem = "DistRecv(" & i.ToString & ").Z(""" & strComp & """)"
                     obj = ControlContext.resolve(strItem)
-                    If i = 1 Then DataByCompForThisRecv.Add(obj.units("CurrentUnits"))
-                    DataByCompForThisRecv.Add(FormatValue(obj.value("CurrentUnits")))
+                    If i = 1 Then DataForThisComp.Add(obj.units("CurrentUnits"))
+                    DataForThisComp.Add(FormatValue(obj.value("CurrentUnits")))
                 Else
                     strItem = "DistRecv(" & i.ToString & ").Zm(""" & strComp & """)"
                     obj = ControlContext.resolve(strItem)
-                    If i = 1 Then DataByCompForThisRecv.Add(obj.units("CurrentUnits"))
-                    DataByCompForThisRecv.Add(FormatValue(obj.value("CurrentUnits")))
+                    If i = 1 Then DataForThisComp.Add(obj.units("CurrentUnits"))
+                    DataForThisComp.Add(FormatValue(obj.value("CurrentUnits")))
                 End If
             Next
         Next
@@ -175,11 +173,11 @@ Partial Friend Class Reporter
             row.AppendChild(rowData)
         Next
 
-        For Each DataByCompForThisRecv In DataByCompList
+        For Each DataForThisComp In HoldupByComp
             row = xDoc.CreateElement("Row")
             table.AppendChild(row)
             i = 1
-            For Each value In DataByCompForThisRecv
+            For Each value In DataForThisComp
                 rowData = BuildRowDataElement(i, value, "")
                 row.AppendChild(rowData)
                 i = i + 1
@@ -197,11 +195,11 @@ Partial Friend Class Reporter
             row.AppendChild(rowData)
         Next
 
-        For Each DataByCompForThisRecv In HoldupByComp
+        For Each DataForThisComp In CompositionByComp
             row = xDoc.CreateElement("Row")
             table.AppendChild(row)
             i = 1
-            For Each value In DataByCompForThisRecv
+            For Each value In DataForThisComp
                 rowData = BuildRowDataElement(i, value, "")
                 row.AppendChild(rowData)
                 i = i + 1

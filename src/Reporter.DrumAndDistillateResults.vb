@@ -9,7 +9,7 @@ Partial Friend Class Reporter
     ''' mass-basis variables. node is passed ByRef, so the caller sees the last cell built.
     ''' </summary>
     Private Sub PopulateDrumCompositionTab_(ByRef tab As XmlNode, ByRef node As XmlNode, ByVal basis As String, ByVal NCols As Integer, ByVal StartCol As Integer)
-        Dim resw, compList As Object
+        Dim result, compList As Object
         compList = ControlContext.ComponentList.components
         ' Liquid 1 and Liquid 2 rows appear only in the three-phase or free-water phase modes,
         ' with Normal initialisation, and only when that phase's drum holdup exceeds 1e-5.
@@ -18,7 +18,7 @@ Partial Friend Class Reporter
         Dim setx2 As Boolean = (Equals(ControlContext.ValidPhases.Value, "Vapor-Liquid-Liquid") OrElse Equals(ControlContext.ValidPhases.Value, "Vapor-Liquid-LiquidCondenser") OrElse Equals(ControlContext.ValidPhases.Value, "Vapor-Liquid-FreeWater") OrElse Equals(ControlContext.ValidPhases.Value, "Vapor-Liquid-FreeWaterCondenser")) AndAlso Equals(ControlContext.InitMode.Value, "Normal") AndAlso ControlContext.Drum(1).Ml2.Value > 0.00001
         Dim units As String
         Dim row As XmlNode
-        Dim cmd As String
+        Dim address As String
 
         Dim col As Integer = 0
         Dim compNames As New ArrayList
@@ -33,44 +33,44 @@ Partial Friend Class Reporter
         For Each comp In compList
             compNames.Add(comp)
             If basis = "Mole" Then
-                cmd = "Drum(1).Mc(""" & comp & """)"
-                resw = ControlContext.resolve(cmd)
+                address = "Drum(1).Mc(""" & comp & """)"
+                result = ControlContext.resolve(address)
                 ' col stays 0 throughout this loop, so a units entry is added for every component.
                 ' The units cell of the holdup row uses only the first entry.
-                If col = 0 Then componentHoldupUnits.Add(resw.units("CurrentUnits"))
-                componentHoldup.Add(FormatValue(CDbl(resw.value("CurrentUnits"))))
-                cmd = "Drum(1).x(""" & comp & """)"
-                resw = ControlContext.resolve(cmd)
+                If col = 0 Then componentHoldupUnits.Add(result.units("CurrentUnits"))
+                componentHoldup.Add(FormatValue(CDbl(result.value("CurrentUnits"))))
+                address = "Drum(1).x(""" & comp & """)"
+                result = ControlContext.resolve(address)
                 ' Compositions are read without a unit argument, so their units cell is left
                 ' blank.
-                liquidComposition.Add(FormatValue(CDbl(resw.value)))
+                liquidComposition.Add(FormatValue(CDbl(result.value)))
                 If setx1 Then
-                    cmd = "Drum(1).x1(""" & comp & """)"
-                    resw = ControlContext.resolve(cmd)
-                    liquid1Composition.Add(FormatValue(CDbl(resw.value)))
+                    address = "Drum(1).x1(""" & comp & """)"
+                    result = ControlContext.resolve(address)
+                    liquid1Composition.Add(FormatValue(CDbl(result.value)))
                 End If
                 If setx2 Then
-                    cmd = "Drum(1).x2(""" & comp & """)"
-                    resw = ControlContext.resolve(cmd)
-                    liquid2Composition.Add(FormatValue(CDbl(resw.value)))
+                    address = "Drum(1).x2(""" & comp & """)"
+                    result = ControlContext.resolve(address)
+                    liquid2Composition.Add(FormatValue(CDbl(result.value)))
                 End If
             Else
-                cmd = "Drum(1).Mmc(""" & comp & """)"
-                resw = ControlContext.resolve(cmd)
-                If col = 0 Then componentHoldupUnits.Add(resw.units("CurrentUnits"))
-                componentHoldup.Add(FormatValue(CDbl(resw.value("CurrentUnits"))))
-                cmd = "Drum(1).xm(""" & comp & """)"
-                resw = ControlContext.resolve(cmd)
-                liquidComposition.Add(FormatValue(CDbl(resw.value)))
+                address = "Drum(1).Mmc(""" & comp & """)"
+                result = ControlContext.resolve(address)
+                If col = 0 Then componentHoldupUnits.Add(result.units("CurrentUnits"))
+                componentHoldup.Add(FormatValue(CDbl(result.value("CurrentUnits"))))
+                address = "Drum(1).xm(""" & comp & """)"
+                result = ControlContext.resolve(address)
+                liquidComposition.Add(FormatValue(CDbl(result.value)))
                 If setx1 Then
-                    cmd = "Drum(1).xm1(""" & comp & """)"
-                    resw = ControlContext.resolve(cmd)
-                    liquid1Composition.Add(FormatValue(CDbl(resw.value)))
+                    address = "Drum(1).xm1(""" & comp & """)"
+                    result = ControlContext.resolve(address)
+                    liquid1Composition.Add(FormatValue(CDbl(result.value)))
                 End If
                 If setx2 Then
-                    cmd = "Drum(1).xm2(""" & comp & """)"
-                    resw = ControlContext.resolve(cmd)
-                    liquid2Composition.Add(FormatValue(CDbl(resw.value)))
+                    address = "Drum(1).xm2(""" & comp & """)"
+                    result = ControlContext.resolve(address)
+                    liquid2Composition.Add(FormatValue(CDbl(result.value)))
                 End If
             End If
         Next

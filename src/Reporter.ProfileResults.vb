@@ -45,12 +45,12 @@ Partial Friend Class Reporter
 		Dim dataobj As Object
 
 		' Get output flag
-		Dim molar As String = ControlContext.ResultsBasis.value
+		Dim basis As String = ControlContext.ResultsBasis.value
 		Dim validPhases As String = ControlContext.ValidPhases.value
 		' IsMatch finds "Yes" anywhere in the text, so any value containing it counts as having a
 		' drum.
 		Dim hasDrum As Boolean = Regex.IsMatch(ControlContext.RefluxDrum.value, "Yes")
-		Dim condType As Boolean = Regex.IsMatch(ControlContext.Condenser.condensertype.value, "2nd condenser")
+		Dim hasCondenser2 As Boolean = Regex.IsMatch(ControlContext.Condenser.condensertype.value, "2nd condenser")
 		' colend is the last stage shown and is labelled "Pot".
 		Dim colend As Integer = ControlContext.NStageAct.value
 
@@ -119,7 +119,7 @@ Partial Friend Class Reporter
 		' Any basis other than exactly "Mole" takes the mass arrays, and any phase setting other
 		' than exactly "Vapor-Liquid" takes the three-flow layout.
 		If validPhases = "Vapor-Liquid" Then
-			If molar = "Mole" Then
+			If basis = "Mole" Then
 				' Molar mode units of liquid and vapor
 				dataobj = ControlContext.Flout(1)
 				cell = BuildRowDataElement(5, dataobj.units, "LiquidFlow")
@@ -138,7 +138,7 @@ Partial Friend Class Reporter
 			End If
 		Else
 			' Liquid/Liquid case
-			If molar = "Mole" Then
+			If basis = "Mole" Then
 				dataobj = ControlContext.Fl1out(1)
 				cell = BuildRowDataElement(5, dataobj.units, "LiquidFlow")
 				headerRow.AppendChild(cell)
@@ -167,7 +167,7 @@ Partial Friend Class Reporter
 		If hasDrum Then
 			stg -= 1
 		End If
-		If condType = True Then
+		If hasCondenser2 = True Then
 			stg -= 1
 		End If
 
@@ -189,7 +189,7 @@ Partial Friend Class Reporter
 					stageLabel = "Drum"
 					stageindex = 0
 				Case Is = 0
-					If condType = True Then
+					If hasCondenser2 = True Then
 						stageLabel = "Condenser 2"
 						stageindex = -1
 					Else
@@ -218,7 +218,7 @@ Partial Friend Class Reporter
 			' The column numbers 5-7 and the phase and basis branches must match the header and
 			' units rows above, or values end up under the wrong heading.
 			If validPhases = "Vapor-Liquid" Then
-				If molar = "Mole" Then
+				If basis = "Mole" Then
 					' Molar mode units of liquid and vapor
 					cell = BuildRowDataElement(5, FormatValue(ControlContext.Flout(stageindex).value("CurrentUnits")), "")
 					headerRow.AppendChild(cell)
@@ -233,7 +233,7 @@ Partial Friend Class Reporter
 				End If
 			Else
 				' Liquid/Liquid case
-				If molar = "Mole" Then
+				If basis = "Mole" Then
 					cell = BuildRowDataElement(5, FormatValue(ControlContext.Fl1out(stageindex).value("CurrentUnits")), "")
 					headerRow.AppendChild(cell)
 					cell = BuildRowDataElement(6, FormatValue(ControlContext.Fl2out(stageindex).value("CurrentUnits")), "")

@@ -15,10 +15,10 @@ Partial Friend Class Reporter
 
         Dim xResultsNode As Xml.XmlNode
         Dim xNode As Xml.XmlNode
-        Dim xMultipleBatchNode As Xml.XmlNode
-        Dim currCondType As String
+        Dim xFormNode As Xml.XmlNode
+        Dim configuration As String
 
-        currCondType = ControlContext.configuration.value
+        configuration = ControlContext.configuration.value
 
         Try
             ' Inside Aspen Plus the variables are not refreshed before reading.
@@ -40,49 +40,49 @@ Partial Friend Class Reporter
 
                 ' The carried-over initial charge only exists from the second batch onward.
                 If ControlContext.BatchNumber.value > 1.0 Then
-                    xMultipleBatchNode = BuildMultipleBatchInitialCharge()
-                    If xMultipleBatchNode IsNot Nothing Then xResultsNode.AppendChild(xMultipleBatchNode)
+                    xFormNode = BuildMultipleBatchInitialCharge()
+                    If xFormNode IsNot Nothing Then xResultsNode.AppendChild(xFormNode)
                 End If
 
-                xMultipleBatchNode = BuildChargeStreamResults()
-                If xMultipleBatchNode IsNot Nothing Then xResultsNode.AppendChild(xMultipleBatchNode)
+                xFormNode = BuildChargeStreamResults()
+                If xFormNode IsNot Nothing Then xResultsNode.AppendChild(xFormNode)
 
-                xMultipleBatchNode = BuildPotResults()
-                xResultsNode.AppendChild(xMultipleBatchNode)
+                xFormNode = BuildPotResults()
+                xResultsNode.AppendChild(xFormNode)
 
                 ' A pot-only configuration has no column, so profile, condenser, reflux,
                 ' distillate and holdup sections are left out.
-                If currCondType <> "Pot" Then
-                    xMultipleBatchNode = BuildProfileResults()
-                    xResultsNode.AppendChild(xMultipleBatchNode)
+                If configuration <> "Pot" Then
+                    xFormNode = BuildProfileResults()
+                    xResultsNode.AppendChild(xFormNode)
 
-                    xMultipleBatchNode = BuildCondenserResults()
-                    xResultsNode.AppendChild(xMultipleBatchNode)
+                    xFormNode = BuildCondenserResults()
+                    xResultsNode.AppendChild(xFormNode)
 
                     ' Matches "2nd condenser" anywhere in the condenser type text.
                     If Regex.IsMatch(ControlContext.Condenser.condensertype.value, "2nd condenser") Then
-                        xMultipleBatchNode = BuildCondenser2Results()
-                        xResultsNode.AppendChild(xMultipleBatchNode)
+                        xFormNode = BuildCondenser2Results()
+                        xResultsNode.AppendChild(xFormNode)
                     End If
 
-                    xMultipleBatchNode = BuildRefluxResults()
-                    If xMultipleBatchNode IsNot Nothing Then xResultsNode.AppendChild(xMultipleBatchNode)
+                    xFormNode = BuildRefluxResults()
+                    If xFormNode IsNot Nothing Then xResultsNode.AppendChild(xFormNode)
 
-                    xMultipleBatchNode = BuildDistillateResults()
-                    xResultsNode.AppendChild(xMultipleBatchNode)
+                    xFormNode = BuildDistillateResults()
+                    xResultsNode.AppendChild(xFormNode)
 
-                    xMultipleBatchNode = BuildHoldupSummaryResults()
-                    xResultsNode.AppendChild(xMultipleBatchNode)
+                    xFormNode = BuildHoldupSummaryResults()
+                    xResultsNode.AppendChild(xFormNode)
                 End If
 
-                xMultipleBatchNode = BuildControllerResults()
-                If xMultipleBatchNode IsNot Nothing Then xResultsNode.AppendChild(xMultipleBatchNode)
+                xFormNode = BuildControllerResults()
+                If xFormNode IsNot Nothing Then xResultsNode.AppendChild(xFormNode)
 
-                xMultipleBatchNode = BuildOpStepResults()
-                If xMultipleBatchNode IsNot Nothing Then xResultsNode.AppendChild(xMultipleBatchNode)
+                xFormNode = BuildOpStepResults()
+                If xFormNode IsNot Nothing Then xResultsNode.AppendChild(xFormNode)
 
-                xMultipleBatchNode = BuildMultipleBatchResults()
-                xResultsNode.AppendChild(xMultipleBatchNode)
+                xFormNode = BuildMultipleBatchResults()
+                xResultsNode.AppendChild(xFormNode)
 
             End If
 
@@ -320,13 +320,13 @@ Partial Friend Class Reporter
                     ' This setting decides whether steps resolve under OpStepModel or OpStep;
                     ' GetOpStepName uses the same rule.
                     bMultipleTriggers = (ControlContext.resolve("SUPPORTMULTIPLETRIGGERS").value = "Yes")
-                    Dim trigType As String
+                    Dim stepPath As String
                     If bMultipleTriggers Then
-                        trigType = "OpStepModel(""" & currOpStepName & """)"
+                        stepPath = "OpStepModel(""" & currOpStepName & """)"
                     Else
-                        trigType = "OpStep(""" & currOpStepName & """)"
+                        stepPath = "OpStep(""" & currOpStepName & """)"
                     End If
-                    currSimTime = ControlContext.resolve(trigType).EndTime.value
+                    currSimTime = ControlContext.resolve(stepPath).EndTime.value
                     currExecTime = currExecTime + currSimTime
                     xNode.InnerText = FormatValue(currExecTime)
                 End If
@@ -372,14 +372,14 @@ Partial Friend Class Reporter
 
         For Each currOpStepName In xOpStepList
 
-            Dim trigType As String
+            Dim stepPath As String
             If bMultipleTriggers Then
-                trigType = "OpStepModel(""" & currOpStepName & """)"
+                stepPath = "OpStepModel(""" & currOpStepName & """)"
             Else
-                trigType = "OpStep(""" & currOpStepName & """)"
+                stepPath = "OpStep(""" & currOpStepName & """)"
             End If
 
-            currExecTime = ControlContext.resolve(trigType).EndTime.value
+            currExecTime = ControlContext.resolve(stepPath).EndTime.value
             If currExecTime > maxExecTime Then
                 maxExecTime = currExecTime
                 maxExecTimeOpStepName = currOpStepName
