@@ -190,9 +190,7 @@ Public Class Main
 
     Private Sub EnsureReportFileName(ByVal blk)
         'make sure report file exists
-        Dim sReportFormat As String = blk.ReportFormat.value
         Dim sName As String = oApp.ActiveDocument.Name
-        Dim sPath As String = oApp.ActiveDocument.Path
         ' The default report file name is reset on every BatchSep, not only on blk.
         SetDefaultReportFileName(sName)
         Dim sReportFile As String = blk.ReportFile.value
@@ -262,8 +260,7 @@ Public Class Main
             Dim r As Reporter = cReporters(sBlock)
             If r Is Nothing Then Exit Sub
 
-            Dim ablock1 = oSim.Flowsheet
-            Dim ablock = ablock1.resolve(sBlock)
+            Dim ablock = oSim.Flowsheet.resolve(sBlock)
             Dim sNewReportFileName As String
             Select Case sProperty
                 Case "ReportEnabled"
@@ -306,10 +303,8 @@ Public Class Main
 
 #Region "Public Sub CloseReport()"
     Public Sub CloseReport()
-        ' Setting r to Nothing clears only the loop variable. The list itself is dropped below.
         For Each r As Reporter In cReporters.Values
             r.Dispose()
-            r = Nothing
         Next
         ' After this, reporters exist again only once a BS* user event or the Application setter
         ' recreates them.
@@ -375,7 +370,6 @@ Public Class Main
                 If Not cReporters Is Nothing Then
                     For Each r As Reporter In cReporters.Values
                         r.Dispose()
-                        r = Nothing
                     Next
                     cReporters = Nothing
 
@@ -404,7 +398,6 @@ Public Class Main
         Dim r As Reporter = cReporters(sBlockName)
         cReporters.Remove(sBlockName)
         If Not r Is Nothing Then r.Dispose()
-        r = Nothing
     End Sub
 
     Private Sub OnDeletedStream(ByVal sStreamName) Implements AspenCustomModelerLibrary.IAspenModelerEvents.OnDeletedStream
@@ -430,7 +423,6 @@ Public Class Main
             Try
                 For Each r As Reporter In cReporters.Values
                     r.Dispose()
-                    r = Nothing
                 Next
                 cReporters = Nothing
             Catch er As Exception
@@ -470,7 +462,6 @@ Public Class Main
                 If Not cReporters Is Nothing Then
                     For Each r As Reporter In cReporters.Values
                         r.Dispose()
-                        r = Nothing
                     Next
                     cReporters = Nothing
                 End If
@@ -510,8 +501,7 @@ Public Class Main
                 'if there is an error, convert may call the OnNewStream event which will call update internals again
                 If Not oApp Is Nothing Then oApp.Msg("Error in Cycle Manager OnNewBlock event.")
             End Try
-            Dim sMsg As String = "In OnNewBlock. Calling CreateReporter"
-            oApp.Msg(sMsg)
+            oApp.Msg("In OnNewBlock. Calling CreateReporter")
             'ensure the report file name is set
             Call EnsureReportFileName(oBlock)
 

@@ -280,7 +280,7 @@ Partial Friend Class Reporter
             d = d + 1
         Next
 
-        Me.SetWidth((xTable))
+        Me.SetWidth(xTable)
 
         Return xResForm
 

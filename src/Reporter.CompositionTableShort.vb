@@ -15,7 +15,6 @@ Partial Friend Class Reporter
 
         Dim tablerefluxdrum As Boolean
         Dim tablensta As Integer
-        Dim resultsbasis As String
 
         Dim stage As String
         Dim pro As String
@@ -36,7 +35,6 @@ Partial Friend Class Reporter
 
         tablerefluxdrum = Regex.IsMatch(CStr(ControlContext.RefluxDrum.value), "Yes")
         tablensta = ControlContext.NStageAct.value
-        resultsbasis = ControlContext.ResultsBasis.value
         comp_list = ControlContext.ComponentList.components
         condensertype = ControlContext.Condenser.condensertype.value
         ' Defaults to the first condenser's type so the stage -1 test below always has a value,

@@ -81,7 +81,6 @@ Partial Friend Class Reporter
 
 		Dim nRow As XmlNode
 		Dim nHdr As XmlNode
-		Dim nCell As XmlNode
 
 		Dim nComps As Integer
 		Dim comp As String

@@ -16,7 +16,6 @@ Partial Friend Class Reporter
         ' Otherwise their lists stay empty and the rows are skipped further down.
         Dim setx1 As Boolean = (Equals(ControlContext.ValidPhases.Value, "Vapor-Liquid-Liquid") OrElse Equals(ControlContext.ValidPhases.Value, "Vapor-Liquid-LiquidCondenser") OrElse Equals(ControlContext.ValidPhases.Value, "Vapor-Liquid-FreeWater") OrElse Equals(ControlContext.ValidPhases.Value, "Vapor-Liquid-FreeWaterCondenser")) AndAlso Equals(ControlContext.InitMode.Value, "Normal") AndAlso ControlContext.Drum(1).Ml1.Value > 0.00001
         Dim setx2 As Boolean = (Equals(ControlContext.ValidPhases.Value, "Vapor-Liquid-Liquid") OrElse Equals(ControlContext.ValidPhases.Value, "Vapor-Liquid-LiquidCondenser") OrElse Equals(ControlContext.ValidPhases.Value, "Vapor-Liquid-FreeWater") OrElse Equals(ControlContext.ValidPhases.Value, "Vapor-Liquid-FreeWaterCondenser")) AndAlso Equals(ControlContext.InitMode.Value, "Normal") AndAlso ControlContext.Drum(1).Ml2.Value > 0.00001
-        Dim units As String
         Dim row As XmlNode
         Dim address As String
 

@@ -12,7 +12,7 @@ Partial Class Reporter
     ''' </summary>
     Private Sub PopulateMeasurementTab(ByRef tab As XmlNode, ExpName As String)
 
-        Dim node As XmlNode, row As XmlNode, parent As XmlNode, tbl As XmlNode
+        Dim node As XmlNode, parent As XmlNode, tbl As XmlNode
         Dim ValueSource As Object
         Dim ValueElem As Object
         Dim compchargebasis As String
@@ -25,7 +25,7 @@ Partial Class Reporter
 
         Dim meas As Object
         Dim measName As String
-        Dim NDoses As Integer, iDose As Integer
+        Dim NDoses As Integer
         Dim Mname As String, Cname As String, Pname As String, preferredUnits As String, Dname As String
         Dim val As Double
         Dim TimeIndex As Integer

@@ -14,8 +14,6 @@ Partial Friend Class Reporter
         Dim statusName As String
         Dim node As XmlNode
         Dim itemNode As XmlNode
-        Dim status As String
-        Dim items As Object
         Dim item As Integer
         Dim setItems As Object
 
@@ -280,10 +278,6 @@ Partial Friend Class Reporter
 
         Dim species As XmlNode
         Dim tab As XmlNode
-        Dim ht As Object
-
-        ht = Me.ControlContext.pot.HeatTransfer
-
         species = BuildInputForm("Species", "")
         tab = BuildTab("Main")
 

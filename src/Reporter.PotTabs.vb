@@ -66,7 +66,6 @@ Partial Friend Class Reporter
 		Dim colname As String
 		
 		Dim columnNames As New ArrayList
-		Dim validphases As New ArrayList
 		Dim totalRow As New ArrayList
 		Dim holdupRows As New ArrayList
 		Dim components As ArrayList
@@ -288,8 +287,8 @@ Partial Friend Class Reporter
 			results = pot.Level_L2
 			' A second liquid level at or below 1e-5 is reported as a plain zero instead of the
 			' resolved value.
-			If results.value <= CDbl(1.0E-05) Then
-				obj = BuildDataElement("Liquid level 2", CDbl(0), "")
+			If results.value <= 1.0E-05 Then
+				obj = BuildDataElement("Liquid level 2", 0.0, "")
 			Else
 				obj = BuildDataElement("Liquid level 2", results, True)
 			End If

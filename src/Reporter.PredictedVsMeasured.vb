@@ -42,7 +42,7 @@ Partial Friend Class Reporter
                     Case "Pressure"
                         If pot.P.spec <> "Fixed" Then process = True
                     Case Else
-                        If Not CBool(measureValue.Contains("flow")) Then process = True
+                        If Not measureValue.Contains("flow") Then process = True
                 End Select
 
                 If Not process Then Continue For

@@ -257,8 +257,6 @@ Partial Friend Class Reporter
 	End Sub
 
 	Private Sub PopulateReactionTab(ByRef tab As XmlNode)
-		Dim _GlobalList As Object = ControlContext.ComponentList.components
-
 		BuildCompositionTable(tab, "Reaction Composition", "rate", "lf", False, True)
 	End Sub
 

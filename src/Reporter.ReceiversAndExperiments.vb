@@ -254,13 +254,8 @@ Partial Friend Class Reporter
         Dim node As XmlNode
         Dim var As Object
         Dim Exp As Object
-        Dim Rex As Object
-        Dim basis As String
 
         Exp = ControlContext.Experiments(ExpName)
-        Rex = Exp.Reactor
-
-        basis = Rex.CompChargeBasis.value
 
         'Doses
         Dim nDoses As Integer = Exp.NDoses.value

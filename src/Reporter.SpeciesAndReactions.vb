@@ -164,11 +164,10 @@ Partial Class Reporter
     ''' <summary>
     ''' Adds one tab per reaction under each configured reaction model's node.
     ''' </summary>
-    Private Function BuildReactionModels(ByRef head As XmlNode) As XmlNode
+    Private Sub BuildReactionModels(ByRef head As XmlNode)
         Dim modelnodes As XmlNode
         Dim tab As XmlNode
-        Dim rm As Object = Nothing
-        Dim ret As XmlNode
+        Dim rm As Object
 
         rm = ControlContext.ReactionModelsSet.value
         Const lab As String = "Reaction Model"
@@ -187,19 +186,17 @@ Partial Class Reporter
                 modelnodes.AppendChild(tab)
             Next
         Next
-        Return ret
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Resolves the route to an object and appends every reaction in its set to the same tab.
     ''' </summary>
-    Private Function PopulateReactionConfiguration(ByRef tab As XmlNode, ByVal route As String)
-        Dim obj As Object = Nothing
-        obj = ControlContext.Application.Simulation.Flowsheet.Resolve(route)
+    Private Sub PopulateReactionConfiguration(ByRef tab As XmlNode, ByVal route As String)
+        Dim obj As Object = ControlContext.Application.Simulation.Flowsheet.Resolve(route)
         For Each rxn As String In obj.RxnSet.value
             PopulateReaction(tab, obj, rxn)
         Next
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Appends one reaction of the reaction model rm to tab: its name and type, the kinetic

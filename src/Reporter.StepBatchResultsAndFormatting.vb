@@ -208,7 +208,7 @@ Private Function FormatValue(ByVal value As Double) As String
     ' Rounds to SigFig significant figures by formatting in scientific notation and parsing
     ' back. With SigFig 3, the pattern is "#.##e+000", so 12345.678 becomes "1.23e+004" and then
     ' 12300.
-    p = New String(Convert.ToChar("#"), 1) & "." & New String(Convert.ToChar("#"), Math.Max(SigFig - 1, 0)) & "e+000"
+    p = "#." & New String("#"c, Math.Max(SigFig - 1, 0)) & "e+000"
     d = Convert.ToDouble(Format(value, p))
 
     ' Any magnitude below 1e-9 after rounding is shown as "0".
@@ -219,33 +219,33 @@ Private Function FormatValue(ByVal value As Double) As String
       ' Magnitudes under 0.001 switch to exponent form so that leading zeros do not use up the
       ' digits.
       Case Is < 0.001
-        Return Format(d, "#." & New String(Convert.ToChar("#"), Math.Max(SigFig - 1, 0)) & "e+00")
+        Return Format(d, "#." & New String("#"c, Math.Max(SigFig - 1, 0)) & "e+00")
       Case Is < 1
         ' Below 1 there are SigFig decimal places after a leading 0. With SigFig 3, 0.0123
         ' prints as "0.0123".
-        Return Format(d, "0." & New String(Convert.ToChar("#"), SigFig))
+        Return Format(d, "0." & New String("#"c, SigFig))
       Case Is < 10
         ' Each band from here down adds one integer digit and drops one decimal place, so about
         ' SigFig digits show in total. With SigFig 4, 56.79 uses "##.##". Math.Max stops the
         ' decimal count going negative when SigFig is smaller than the integer digit count.
-        Return Format(d, "#." & New String(Convert.ToChar("#"), Math.Max(SigFig - 1, 0)))
+        Return Format(d, "#." & New String("#"c, Math.Max(SigFig - 1, 0)))
       Case Is < 100
-        Return Format(d, "##." & New String(Convert.ToChar("#"), Math.Max(SigFig - 2, 0)))
+        Return Format(d, "##." & New String("#"c, Math.Max(SigFig - 2, 0)))
       Case Is < 1000
-        Return Format(d, "###." & New String(Convert.ToChar("#"), Math.Max(SigFig - 3, 0)))
+        Return Format(d, "###." & New String("#"c, Math.Max(SigFig - 3, 0)))
       Case Is < 10000
-        Return Format(d, "####." & New String(Convert.ToChar("#"), Math.Max(SigFig - 4, 0)))
+        Return Format(d, "####." & New String("#"c, Math.Max(SigFig - 4, 0)))
       Case Is < 100000
-        Return Format(d, "#####." & New String(Convert.ToChar("#"), Math.Max(SigFig - 5, 0)))
+        Return Format(d, "#####." & New String("#"c, Math.Max(SigFig - 5, 0)))
       ' 100000 and above go back to exponent form.
       Case Else
-        Return Format(d, "#." & New String(Convert.ToChar("#"), Math.Max(SigFig - 1, 0)) & "e+00")
+        Return Format(d, "#." & New String("#"c, Math.Max(SigFig - 1, 0)) & "e+00")
     End Select
   End Function
 
   Private Sub CacheSigFig()
     Dim reg As Microsoft.Win32.RegistryKey
-    Dim badString() As String
+    Dim ver() As String
 
     ' Without ACMObject the registry is not read, and SigFig keeps whatever value it already
     ' had.
@@ -253,8 +253,8 @@ Private Function FormatValue(ByVal value As Double) As String
     Try
       ' Only the major and minor parts of the version name the registry key. A version with
       ' fewer than two parts throws, and the Catch then applies 6.
-      badString = System.Text.RegularExpressions.Regex.Split(ControlContext.Application.Version, "\.")
-      reg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\AspenTech\AMSystem\" & badString(0) & "." & badString(1) & "\Settings\Preferences", False)
+      ver = System.Text.RegularExpressions.Regex.Split(ControlContext.Application.Version, "\.")
+      reg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\AspenTech\AMSystem\" & ver(0) & "." & ver(1) & "\Settings\Preferences", False)
       SigFig = Math.Max(CInt(reg.GetValue("SigFig")), 1)
 
       ' A stored value below 1 is replaced by 6, not by 1.
@@ -309,11 +309,9 @@ Private Function FormatValue(ByVal value As Double) As String
 
       Dim g As Graphics
       Dim dc As IntPtr
-      Dim hdc As Integer
 
       g = Graphics.FromHwnd(IntPtr.Zero)
       dc = g.GetHdc()
-      hdc = dc.ToInt32
       ' The Graphics is busy while its device context is held, so it is released before the
       ' resolution is read.
       g.ReleaseHdc(dc)
@@ -326,18 +324,16 @@ Private Function FormatValue(ByVal value As Double) As String
       g.Dispose()
 
       ' At 96 pixels per inch, 1440 twips gives 96 pixels.
-      Return CInt(Twips / 1440 * PixelsPerInch)
+      Return CInt(Twips / TwipsPerInch * PixelsPerInch)
 
   End Function
   Private Function PixelsToTwips(ByVal Pixels As Integer, ByVal IsHorizontal As Boolean) As Integer
       Dim g As Graphics
       Dim dc As IntPtr
-      Dim hdc As Integer
       Dim inches As Double
 
       g = Graphics.FromHwnd(IntPtr.Zero)
       dc = g.GetHdc()
-      hdc = dc.ToInt32
       ' The Graphics is busy while its device context is held, so it is released before the
       ' resolution is read.
       g.ReleaseHdc(dc)
@@ -350,7 +346,7 @@ Private Function FormatValue(ByVal value As Double) As String
       g.Dispose()
 
       inches = Pixels / PixelsPerInch
-      Return CInt(inches * 1440)
+      Return CInt(inches * TwipsPerInch)
 
   End Function
   Private Function FindTwipLength(nodes As XmlNodeList) As Integer

@@ -221,7 +221,6 @@ Partial Friend Class Reporter
         tab.AppendChild(node)
 
         'pressure drop calc method
-        attrib = sect.PackType
         ' The method is hidden only when the vendor is RASCHIG and the pack name is also in cFO.
         ' Any other vendor, or a Raschig pack outside the list, still shows it.
         If Not cPack.VendorName.Equals("RASCHIG") Or Array.IndexOf(cFO, cPack.PackName) = -1 Then
@@ -273,21 +272,18 @@ Partial Friend Class Reporter
 
                 'c1
                 If .C1 <> TPSR_RMISS Then
-                    attrib = sect.C1
                     node = BuildDataElement("Stichlmair constant 1", .C1, "")
                     tab.AppendChild(node)
                 End If
 
                 'c2
                 If .C2 <> TPSR_RMISS Then
-                    attrib = sect.C2
                     node = BuildDataElement("Stichlmair constant 2", .C2, "")
                     tab.AppendChild(node)
                 End If
 
                 'c3
                 If .C3 <> TPSR_RMISS Then
-                    attrib = sect.C3
                     node = BuildDataElement("Stichlmair constant 3", .C3, "")
                     tab.AppendChild(node)
                 End If
@@ -304,8 +300,7 @@ Partial Friend Class Reporter
     ''' code yields an empty string, so the report shows a blank value instead of failing.
     ''' </summary>
     Private Function GetTextFromCode(ByRef aList As ArrayList, ByVal code As Integer) As String
-        Dim nL As Integer = aList.Count
-        For i As Integer = 0 To nL - 1
+        For i As Integer = 0 To aList.Count - 1
             If aList(i).OptionValue = code Then
                 Return aList(i).DisplayText
             End If

@@ -259,7 +259,7 @@ Partial Friend Class Reporter
            sXMLfile = IO.Path.Combine(IO.Path.GetTempPath, CStr(activeDocument.Name))
            sXMLfile = IO.Path.ChangeExtension(sXMLfile, "xml")
        Else
-           sXMLfile = CStr(wkFolder)
+           sXMLfile = wkFolder
            sXMLfile = IO.Path.Combine(sXMLfile, CStr(ControlContext.ReportFile.Value))
            sXMLfile = IO.Path.ChangeExtension(sXMLfile, "xml")
        End If
@@ -305,7 +305,7 @@ Partial Friend Class Reporter
                ' The xsi prefix is bound to the XML Schema instance namespace. For example, a
                ' location of C:\xsl and a schema of Report.xsd give C:\xsl\Report.xsd.
                Dim schemaAttribute As XmlAttribute = xDoc.CreateAttribute("xsi", "noNamespaceSchemaLocation", "http://www.w3.org/2001/XMLSchema-instance")
-               Dim schemaRef As String = System.String.Concat(sXSLLocation, "\", sSchemaFile)
+               Dim schemaRef As String = sXSLLocation & "\" & sSchemaFile
                schemaAttribute.InnerText = schemaRef
                ' The root built by BuildRoot must be named BatchSepReportDocument, or SchemaNode
                ' is Nothing and the append fails.
