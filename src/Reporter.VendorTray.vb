@@ -13,51 +13,51 @@ Partial Friend Class Reporter
     ''' </summary>
     Private Sub PopulateVendorTraySpec(ByRef form As XmlNode, ByRef sect As Object, cTray As BatchSep.TPSARTray)
         Dim oParentTab As XmlNode = form.SelectSingleNode("Tab[@Name = ""Specification""]")
-        Dim vcTrayType As Object = sect.TrayType
+        Dim attrib As Object = sect.TrayType
         ' Tray type text is looked up once and then compared as literal display strings, so
         ' renaming a display text in TrayTypes silently changes which optional rows appear.
-        Dim sTrayTypeText As String = cTray.TrayTypes(vcTrayType.value).DisplayText
+        Dim sTrayTypeText As String = cTray.TrayTypes(attrib.value).DisplayText
         ' Rows built from already-resolved text pass an empty string as the third argument; rows
         ' built from the section's value objects pass a Boolean instead.
         Dim oElement As XmlNode = BuildDataElement("Tray type", sTrayTypeText, "")
         oParentTab.AppendChild(oElement)
-        vcTrayType = sect.D
-        oElement = BuildDataElement("Diameter", vcTrayType, True)
+        attrib = sect.D
+        oElement = BuildDataElement("Diameter", attrib, True)
         oParentTab.AppendChild(oElement)
-        vcTrayType = sect.Ht
-        oElement = BuildDataElement("Tray spacing", vcTrayType, True)
+        attrib = sect.Ht
+        oElement = BuildDataElement("Tray spacing", attrib, True)
         oParentTab.AppendChild(oElement)
-        Dim vcFoamFac As Object = sect.Passes
+        Dim vcPasses As Object = sect.Passes
         ' The pass count gates the per-panel rows in this method. Panel A is always written, and
         ' each further pass adds one panel: 3 passes gives A, B and C. Counts above 4 still stop
         ' at D.
-        Dim iPasses As Integer = vcFoamFac.value
-        oElement = BuildDataElement("Number of passes", vcFoamFac, False)
+        Dim iPasses As Integer = vcPasses.value
+        oElement = BuildDataElement("Number of passes", vcPasses, False)
         oParentTab.AppendChild(oElement)
         ' Deck thickness is written only for these three tray types.
         If sTrayTypeText = "Sieve" Or sTrayTypeText = "Glitsch Ballast" Or sTrayTypeText = "Nutter Float Valve" Then
-            vcTrayType = sect.DeckThck
-            Dim sDeckThck As String = GetTextFromCode(cTray.DeckThicknesses, vcTrayType.value)
+            attrib = sect.DeckThck
+            Dim sDeckThck As String = GetTextFromCode(cTray.DeckThicknesses, attrib.value)
             oElement = BuildDataElement("Deck thickness", sDeckThck, "")
             oParentTab.AppendChild(oElement)
         End If
         ' Panel arrays are read from index 1 up to 4.
-        vcTrayType = sect.PanelHw(1)
-        oElement = BuildDataElement("Weir height Panel A", vcTrayType, True)
+        attrib = sect.PanelHw(1)
+        oElement = BuildDataElement("Weir height Panel A", attrib, True)
         oParentTab.AppendChild(oElement)
         If iPasses > 1 Then
-            vcTrayType = sect.PanelHw(2)
-            oElement = BuildDataElement("Weir height Panel B", vcTrayType, True)
+            attrib = sect.PanelHw(2)
+            oElement = BuildDataElement("Weir height Panel B", attrib, True)
             oParentTab.AppendChild(oElement)
         End If
         If iPasses > 2 Then
-            vcTrayType = sect.PanelHw(3)
-            oElement = BuildDataElement("Weir height Panel C", vcTrayType, True)
+            attrib = sect.PanelHw(3)
+            oElement = BuildDataElement("Weir height Panel C", attrib, True)
             oParentTab.AppendChild(oElement)
         End If
         If iPasses > 3 Then
-            vcTrayType = sect.PanelHw(4)
-            oElement = BuildDataElement("Weir height Panel D", vcTrayType, True)
+            attrib = sect.PanelHw(4)
+            oElement = BuildDataElement("Weir height Panel D", attrib, True)
             oParentTab.AppendChild(oElement)
         End If
     End Sub
@@ -66,17 +66,17 @@ Partial Friend Class Reporter
     ''' flooding method for the tray types that have one.
     ''' </summary>
     Private Sub PopulateVendorTrayDPDrop(ByRef tab As XmlNode, ByRef sect As Object, cTray As BatchSep.TPSARTray)
-        Dim vcFoamFac As Object = sect.FoamFac
-        Dim oElement As XmlNode = BuildDataElement("System foaming factor", vcFoamFac, False)
+        Dim attrib As Object = sect.FoamFac
+        Dim oElement As XmlNode = BuildDataElement("System foaming factor", attrib, False)
         tab.AppendChild(oElement)
-        vcFoamFac = sect.AeraFac
-        oElement = BuildDataElement("Aeration factor multiplier", vcFoamFac, False)
+        attrib = sect.AeraFac
+        oElement = BuildDataElement("Aeration factor multiplier", attrib, False)
         tab.AppendChild(oElement)
-        vcFoamFac = sect.OverFac
-        oElement = BuildDataElement("Over-design factor", vcFoamFac, False)
+        attrib = sect.OverFac
+        oElement = BuildDataElement("Over-design factor", attrib, False)
         tab.AppendChild(oElement)
-        vcFoamFac = sect.OSecEff
-        oElement = BuildDataElement("Overall section efficiency", vcFoamFac, False)
+        attrib = sect.OSecEff
+        oElement = BuildDataElement("Overall section efficiency", attrib, False)
         tab.AppendChild(oElement)
 
         Dim sTrayTypeText As String
@@ -84,10 +84,10 @@ Partial Friend Class Reporter
         Dim iTrayType As Integer = vcTrayType.value
         sTrayTypeText = cTray.TrayTypes(iTrayType).DisplayText
         If sTrayTypeText = "Sieve" Or sTrayTypeText = "Bubble Cap" Or sTrayTypeText = "Glitsch Ballast" Then
-            vcFoamFac = sect.FldClcMth
+            attrib = sect.FldClcMth
             ' The flooding method list depends on the tray type, so the code is decoded against
             ' FloodCalcMethods(iTrayType) rather than a shared list.
-            Dim sFldClcMth As String = GetTextFromCode(cTray.FloodCalcMethods(iTrayType), vcFoamFac.value)
+            Dim sFldClcMth As String = GetTextFromCode(cTray.FloodCalcMethods(iTrayType), attrib.value)
             oElement = BuildDataElement("Flooding calculation method", sFldClcMth, "")
             tab.AppendChild(oElement)
         End If
@@ -99,131 +99,129 @@ Partial Friend Class Reporter
     Private Sub PopulateVendorTrayLayout(ByRef tab As XmlNode, ByRef sect As Object, cTray As BatchSep.TPSARTray)
         Dim sTrayTypeText As String = cTray.TrayTypes(sect.TrayType.value).DisplayText
         Dim iPasses As Integer = sect.Passes.value
-        Dim vcTrayType As Object
+        Dim attrib As Object
         Dim oElement As XmlNode
         Dim sWorkString As String
         Dim iTrayType As Integer = sect.TrayType.value
         Select Case sTrayTypeText
             Case "Bubble Cap"
-                vcTrayType = sect.CapDia
-                sWorkString = cTray.CapDiameters(vcTrayType.value).DisplayText
+                attrib = sect.CapDia
+                sWorkString = cTray.CapDiameters(attrib.value).DisplayText
                 oElement = BuildDataElement("Cap diameter", sWorkString, "")
                 tab.AppendChild(oElement)
-                vcTrayType = sect.SkrtHght
-                sWorkString = cTray.SkirtHeights(vcTrayType.value).DisplayText
+                attrib = sect.SkrtHght
+                sWorkString = cTray.SkirtHeights(attrib.value).DisplayText
                 oElement = BuildDataElement("Skirt height", sWorkString, "")
                 tab.AppendChild(oElement)
-                vcTrayType = sect.CapSpace
-                oElement = BuildDataElement("Cap spacing", vcTrayType, True)
+                attrib = sect.CapSpace
+                oElement = BuildDataElement("Cap spacing", attrib, True)
                 tab.AppendChild(oElement)
-                vcTrayType = sect.CapSpec
+                attrib = sect.CapSpec
                 ' The specification text is kept as a string for the pattern tests below, while
                 ' its row is built from the value object itself.
-                sWorkString = vcTrayType.value
-                oElement = BuildDataElement("Cap specification", vcTrayType, False)
+                sWorkString = attrib.value
+                oElement = BuildDataElement("Cap specification", attrib, False)
                 tab.AppendChild(oElement)
                 ' These are case-sensitive substring matches, and they are independent. A
                 ' specification containing both words writes both the caps and rows blocks, and
                 ' one containing neither writes neither.
                 If System.Text.RegularExpressions.Regex.IsMatch(sWorkString, "caps") Then
-                    vcTrayType = sect.NumCaps(1)
-                    oElement = BuildDataElement("Number of caps Panel A", vcTrayType, True)
+                    attrib = sect.NumCaps(1)
+                    oElement = BuildDataElement("Number of caps Panel A", attrib, True)
                     tab.AppendChild(oElement)
                     If iPasses > 1 Then
-                        vcTrayType = sect.NumCaps(2)
-                        oElement = BuildDataElement("Number of caps Panel B", vcTrayType, True)
+                        attrib = sect.NumCaps(2)
+                        oElement = BuildDataElement("Number of caps Panel B", attrib, True)
                         tab.AppendChild(oElement)
                     End If
                     If iPasses > 2 Then
-                        vcTrayType = sect.NumCaps(3)
-                        oElement = BuildDataElement("Number of caps Panel C", vcTrayType, True)
+                        attrib = sect.NumCaps(3)
+                        oElement = BuildDataElement("Number of caps Panel C", attrib, True)
                         tab.AppendChild(oElement)
                     End If
                     If iPasses > 3 Then
-                        vcTrayType = sect.NumCaps(4)
-                        oElement = BuildDataElement("Number of caps Panel D", vcTrayType, True)
+                        attrib = sect.NumCaps(4)
+                        oElement = BuildDataElement("Number of caps Panel D", attrib, True)
                         tab.AppendChild(oElement)
                     End If
                 End If
                 If System.Text.RegularExpressions.Regex.IsMatch(sWorkString, "rows") Then
-                    vcTrayType = sect.NumRows(1)
-                    oElement = BuildDataElement("Number of rows Panel A", vcTrayType, True)
+                    attrib = sect.NumRows(1)
+                    oElement = BuildDataElement("Number of rows Panel A", attrib, True)
                     tab.AppendChild(oElement)
                     If iPasses > 1 Then
-                        ' Numrows resolves to the same member as NumRows, because late-bound
-                        ' member lookup in Visual Basic ignores case.
-                        vcTrayType = sect.Numrows(2)
-                        oElement = BuildDataElement("Number of rows Panel B", vcTrayType, True)
+                        attrib = sect.NumRows(2)
+                        oElement = BuildDataElement("Number of rows Panel B", attrib, True)
                         tab.AppendChild(oElement)
                     End If
                     If iPasses > 2 Then
-                        vcTrayType = sect.Numrows(3)
-                        oElement = BuildDataElement("Number of rows Panel C", vcTrayType, True)
+                        attrib = sect.NumRows(3)
+                        oElement = BuildDataElement("Number of rows Panel C", attrib, True)
                         tab.AppendChild(oElement)
                     End If
                     If iPasses > 3 Then
-                        vcTrayType = sect.Numrows(4)
-                        oElement = BuildDataElement("Number of rows Panel D", vcTrayType, True)
+                        attrib = sect.NumRows(4)
+                        oElement = BuildDataElement("Number of rows Panel D", attrib, True)
                         tab.AppendChild(oElement)
                     End If
                 End If
             Case "Sieve"
-                vcTrayType = sect.HlDia
-                oElement = BuildDataElement("Hole diameter", vcTrayType, True)
+                attrib = sect.HlDia
+                oElement = BuildDataElement("Hole diameter", attrib, True)
                 tab.AppendChild(oElement)
-                vcTrayType = sect.HlPtch
-                oElement = BuildDataElement("Hole pitch", vcTrayType, True)
+                attrib = sect.HlPtch
+                oElement = BuildDataElement("Hole pitch", attrib, True)
                 tab.AppendChild(oElement)
-                vcTrayType = sect.HlActAr
-                oElement = BuildDataElement("Sieve hole area to active area fraction", vcTrayType, False)
+                attrib = sect.HlActAr
+                oElement = BuildDataElement("Sieve hole area to active area fraction", attrib, False)
                 tab.AppendChild(oElement)
             Case "Glitsch Ballast", "Koch Flexitray", "Nutter Float Valve"
-                vcTrayType = sect.VlvType
+                attrib = sect.VlvType
                 ' The valve type, thickness, material and lift lists are all indexed by tray type,
                 ' so each code is decoded against that type's own list.
-                sWorkString = GetTextFromCode(cTray.ValveTypes(iTrayType), vcTrayType.value)
+                sWorkString = GetTextFromCode(cTray.ValveTypes(iTrayType), attrib.value)
                 oElement = BuildDataElement("Valve type", sWorkString, "")
                 tab.AppendChild(oElement)
                 If sTrayTypeText = "Glitsch Ballast" Then
-                    vcTrayType = sect.VlvThck
-                    sWorkString = GetTextFromCode(cTray.ValveThicknesses(iTrayType), vcTrayType.value)
+                    attrib = sect.VlvThck
+                    sWorkString = GetTextFromCode(cTray.ValveThicknesses(iTrayType), attrib.value)
                     oElement = BuildDataElement("Valve Thickness", sWorkString, "")
                     tab.AppendChild(oElement)
-                    vcTrayType = sect.VlvMat
-                    sWorkString = GetTextFromCode(cTray.ValveMaterials(iTrayType), vcTrayType.value)
+                    attrib = sect.VlvMat
+                    sWorkString = GetTextFromCode(cTray.ValveMaterials(iTrayType), attrib.value)
                     oElement = BuildDataElement("Valve material", sWorkString, "")
                     tab.AppendChild(oElement)
                 End If
                 If sTrayTypeText = "Nutter Float Valve" Then
-                    vcTrayType = sect.VlvLift
-                    sWorkString = GetTextFromCode(cTray.ValveLifts(iTrayType), vcTrayType.value)
+                    attrib = sect.VlvLift
+                    sWorkString = GetTextFromCode(cTray.ValveLifts(iTrayType), attrib.value)
                     oElement = BuildDataElement("Valve lift", sWorkString, "")
                     tab.AppendChild(oElement)
                 End If
                 ' The active-area count and the per-panel counts are gated separately. Either one,
                 ' both or neither may be written.
                 If CBool(sect.ValveAct.value) Then
-                    vcTrayType = sect.VlvsArea
-                    oElement = BuildDataElement("Number of valves to active area", vcTrayType, True)
+                    attrib = sect.VlvsArea
+                    oElement = BuildDataElement("Number of valves to active area", attrib, True)
                     tab.AppendChild(oElement)
                 End If
                 If CBool(sect.ValvePan.value) Then
-                    vcTrayType = sect.VlvsPanel(1)
-                    oElement = BuildDataElement("Number of valves Panel A", vcTrayType, False)
+                    attrib = sect.VlvsPanel(1)
+                    oElement = BuildDataElement("Number of valves Panel A", attrib, False)
                     tab.AppendChild(oElement)
                     If iPasses > 1 Then
-                        vcTrayType = sect.VlvsPanel(2)
-                        oElement = BuildDataElement("Number of valves Panel B", vcTrayType, False)
+                        attrib = sect.VlvsPanel(2)
+                        oElement = BuildDataElement("Number of valves Panel B", attrib, False)
                         tab.AppendChild(oElement)
                     End If
                     If iPasses > 2 Then
-                        vcTrayType = sect.VlvsPanel(3)
-                        oElement = BuildDataElement("Number of valves Panel C", vcTrayType, False)
+                        attrib = sect.VlvsPanel(3)
+                        oElement = BuildDataElement("Number of valves Panel C", attrib, False)
                         tab.AppendChild(oElement)
                     End If
                     If iPasses > 3 Then
-                        vcTrayType = sect.VlvsPanel(4)
-                        oElement = BuildDataElement("Number of valves Panel D", vcTrayType, False)
+                        attrib = sect.VlvsPanel(4)
+                        oElement = BuildDataElement("Number of valves Panel D", attrib, False)
                         tab.AppendChild(oElement)
                     End If
                 End If
